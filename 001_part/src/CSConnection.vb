@@ -1393,13 +1393,13 @@ Public Class CSConnection
                     Dim du As String
                     Select Case flag
                         Case 52
-                            du = GetRemoteUser(msgs(2)).Display_Name
+                            du = CType(GetRemoteUser(msgs(2)), RUser).Display_Name
                         Case 53
                             du = msgs(7)
                         Case 60
                             du = msgs(4)
                         Case Else
-                            du = GetRemoteUser(msgs(1)).Display_Name
+                            du = CType(GetRemoteUser(msgs(1)), RUser).Display_Name
                     End Select
                     ChatLog(lm.uhname, du, lm.dname, msgs(0))
                 Case Else

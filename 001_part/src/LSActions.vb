@@ -1,8 +1,8 @@
 Imports System.Threading
-Imports OM.OMCommon.Func
-Imports OM.OMSockets
-Imports OM.OMUser
-Imports OM.OMUser.FileRouter
+Imports BELREDOR.OMCommon.Func
+Imports BELREDOR.OMSockets
+Imports BELREDOR.OMUser
+Imports BELREDOR.OMUser.FileRouter
 
 Public Class LSActions
     Private Shared ReadOnly _lock As New Object

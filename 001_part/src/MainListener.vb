@@ -54,7 +54,7 @@ Friend Class MainListener
                 dwPipeMode = 6
                 dwOpenMode = &H80000003
 
-                u8PipeName = "\\.\pipe\OMessengerLS"
+                u8PipeName = "\\.\pipe\VeldaLorLS"
                 _hPipe = CreateNamedPipe(u8PipeName, dwOpenMode, dwPipeMode, 10, 10000, 2000, 10000, System.IntPtr.Zero)
 
                 _pipeThread = New System.Threading.Thread(AddressOf PipeServer)
@@ -66,8 +66,8 @@ Friend Class MainListener
             modCommon.gNETWORKADDR = String.Empty
 
             connectionIP = ConfigOpt.GetOption("IP", "")
-            modCommon.gCOMPANYNAME = modSettingEnc.DecryptStr(ConfigOpt.GetOption("CompanyName", ""), "<SETTINGS_KEY_PLACEHOLDER>")
-            modCommon.gOMREGID = modSettingEnc.DecryptStr(ConfigOpt.GetOption("OMRegID", ""), "<SETTINGS_KEY_PLACEHOLDER>")
+            modCommon.gCOMPANYNAME = modSettingEnc.DecryptStr(ConfigOpt.GetOption("CompanyName", ""), "OM")
+            modCommon.gOMREGID = modSettingEnc.DecryptStr(ConfigOpt.GetOption("OMRegID", ""), "OM")
 
             ' A ChatLog value that is not convertible to Boolean throws here, and the outer Catch
             ' aborts Start.
@@ -112,11 +112,11 @@ Friend Class MainListener
                 modCommon.gCSLINK = True
                 LSConfigure.Server = ConfigOpt.GetOption("CSServer", "")
 
-                LSConfigure.LicenseKey = modSettingEnc.DecryptStr(ConfigOpt.GetOption("Access", ""), "<SETTINGS_KEY_PLACEHOLDER>")
+                LSConfigure.LicenseKey = modSettingEnc.DecryptStr(ConfigOpt.GetOption("Access", ""), "OM")
                 LSConfigure.EncryptType = ConfigOpt.GetOption("EncType", "")
                 ' Any EncType other than "C" or "S" leaves CustomEncryptKey unchanged.
                 If LSConfigure.EncryptType.Trim = "C" Then
-                    LSConfigure.CustomEncryptKey = modSettingEnc.DecryptStr(ConfigOpt.GetOption("EncText", ""), "<SETTINGS_KEY_PLACEHOLDER>")
+                    LSConfigure.CustomEncryptKey = modSettingEnc.DecryptStr(ConfigOpt.GetOption("EncText", ""), "OM")
                 ElseIf LSConfigure.EncryptType.Trim = "S" Then
                     LSConfigure.CustomEncryptKey = "<DEFAULT_ENCRYPT_KEY_PLACEHOLDER>"
                 End If
@@ -129,7 +129,7 @@ Friend Class MainListener
                     LSConfigure.ProxyPort = Val(ConfigOpt.GetOption("ProxyPort", "1180"))
                     If LSConfigure.ProxyPort = 0 Then LSConfigure.ProxyPort = 1180
                     LSConfigure.ProxyUname = ConfigOpt.GetOption("ProxyUser", "")
-                    LSConfigure.ProxyPwd = modSettingEnc.DecryptStr(ConfigOpt.GetOption("ProxyPw", ""), "<SETTINGS_KEY_PLACEHOLDER>")
+                    LSConfigure.ProxyPwd = modSettingEnc.DecryptStr(ConfigOpt.GetOption("ProxyPw", ""), "OM")
                 End If
 
                 modCommon.gCSCon = New CSConnection
@@ -351,7 +351,7 @@ Friend Class MainListener
             Dim msg() As Byte = StringToBytes(Convert.ToChar(18))
 
             Dim udpClient As System.Net.Sockets.UdpClient = New System.Net.Sockets.UdpClient()
-            udpClient.Send(msg, msg.Length, "255.255.255.255", 14110)
+            udpClient.Send(msg, msg.Length, ConfigOpt.GetOption("BroadcastIP", "255.255.255.255"), 14110)
             udpClient.Close()
 
         Catch ex As Exception
