@@ -11,10 +11,13 @@ if [ -n "$need" ]; then
   apt-get update -q && DEBIAN_FRONTEND=noninteractive apt-get install -y -q $need || exit 1
 fi
 bash build.sh || exit 1
-runner=$(dotnet nuget locals global-packages -l | sed 's/^[^:]*: //')/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
-export MONO_IOMAP=all
+runner=$(dotnet nuget locals global-packages -l | sed 's/^[^:]*: //')/xunit.runner.console/2.9.3/tools/net48
+# The manager's tests run from its folder, where it finds ls.cfg and the server program.
+cp "$runner"/* out/
+export MONO_IOMAP=all PATH="$PWD/stubs:$PATH"
 status=0
-mono "$runner" out/tests/ServerTests.dll | tee out/test-results.txt || status=1
+mono out/xunit.console.exe out/tests/ServerTests.dll -noshadow | tee out/test-results.txt || status=1
+(cd out && xvfb-run -a mono xunit.console.exe ManagerTests.dll -noshadow) | tee -a out/test-results.txt || status=1
 total=$(grep -o 'Total: [0-9]*' out/test-results.txt | awk '{s+=$2} END {print s+0}')
 failed=$(grep -oE '(Errors|Failed): [0-9]*' out/test-results.txt | awk '{s+=$2} END {print s+0}')
 echo "$((total - failed)) passed, $failed failed"
