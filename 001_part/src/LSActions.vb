@@ -724,7 +724,7 @@ Public Class LSActions
         Dim filename As String = String.Empty
 
         Dim msg As String
-        Dim hdrlen As Int32 = "'MMM dd,yy','','',''".Length + 2
+        Dim hdrlen As Int32 = "'MMM dd,yy','','','',''".Length + 2
         Dim csvlen As Long
 
         Try
