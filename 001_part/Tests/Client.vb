@@ -11,16 +11,16 @@ Public Class Client
     Private ReadOnly _tcp As TcpClient
     Private ReadOnly _received As New StringBuilder
 
-    Public Sub New(ByVal first As String)
-        _tcp = New TcpClient("127.0.0.1", 14221)
+    Public Sub New(ByVal first As String, Optional ByVal address As String = "127.0.0.1")
+        _tcp = New TcpClient(address, 14221)
         SendRaw(first)
     End Sub
 
     ''' <summary>
     ''' Logs in with the 12 fields host^x^user^display^group^status^...
     ''' </summary>
-    Public Shared Function Login(ByVal user As String, Optional ByVal host As String = "pc") As Client
-        Dim c As New Client(ChrW(2) & String.Join("^", {host, "x", user, "D" & user, "grp", "online", "a", "b", "c", "d", "e", "f"}))
+    Public Shared Function Login(ByVal user As String, Optional ByVal host As String = "pc", Optional ByVal address As String = "127.0.0.1") As Client
+        Dim c As New Client(ChrW(2) & String.Join("^", {host, "x", user, "D" & user, "grp", "online", "a", "b", "c", "d", "e", "f"}), address)
         c.WaitFor(ChrW(163))
         Return c
     End Function

@@ -36,6 +36,13 @@ Public Class LinkServerTests
     End Sub
 
     <Fact>
+    Public Sub S9_StatusPipeAnswersTheServerStatus()
+        Using host As New ServerHost()
+            Assert.Equal("Running<D>", ServerHost.Status())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub S2_LoginListsUsersAndLogoutTellsTheOthers()
         Using host As New ServerHost(), a As Client = Client.Login("alice")
             Dim reply As String = a.WaitFor(ChrW(163))
