@@ -6,7 +6,7 @@ Imports Xunit
 ''' Jobs S6 and S7: files between users of one server, and files kept for users who are away.
 ''' </summary>
 Public Class FileTransferTests
-    Private Shared ReadOnly Payload As String = RandomText(2500)
+    Friend Shared ReadOnly Payload As String = RandomText(2500)
 
     Private Shared Function RandomText(ByVal length As Integer) As String
         Dim b(length - 1) As Byte
@@ -17,7 +17,7 @@ Public Class FileTransferTests
     ''' <summary>
     ''' What the sender's client sends: the data in frames of [2-byte length][3-byte position][data].
     ''' </summary>
-    Private Shared Function Frames(ByVal data As String) As String
+    Friend Shared Function Frames(ByVal data As String) As String
         Dim sb As New StringBuilder
         For i As Integer = 0 To data.Length - 1 Step 1000
             Dim part As String = data.Substring(i, Math.Min(1000, data.Length - i))
@@ -26,7 +26,7 @@ Public Class FileTransferTests
         Return sb.ToString
     End Function
 
-    Private Shared Function Unframe(ByVal received As String) As String
+    Friend Shared Function Unframe(ByVal received As String) As String
         Dim sb As New StringBuilder
         Dim i As Integer = 0
         While i + 5 <= received.Length
@@ -110,10 +110,10 @@ Public Class FileTransferTests
     ''' <summary>
     ''' a uploads a file for b, who is away (flag 18, then 37); it is kept under OfflineMessages.
     ''' </summary>
-    Private Shared Function UploadOfflineFile(ByVal host As ServerHost, ByVal a As Client) As String
+    Friend Shared Function UploadOfflineFile(ByVal host As ServerHost, ByVal a As Client) As String
         a.SendFrame("b@pc", 18, ChrW(18) & "x^F@D@id7@D@doc.txt^" & Payload.Length & "^ok1")
         a.WaitFor(ChrW(38) & "ok1;")
-        Using sender As New Client(ChrW(37) & "1|ok1")
+        Using sender As New Client(ChrW(37) & "1|ok1", host.Host.Address)
             sender.WaitFor(ChrW(114) & ";")
             sender.SendRaw(Frames(Payload))
             Assert.True(sender.WaitClosed())

@@ -60,9 +60,9 @@ Public Class ChatServerHost
     Public Const Port As Integer = 14220
     Private ReadOnly _process As Process
 
-    Public Sub New(ByVal accessKey As String)
+    Public Sub New(ByVal accessKey As String, Optional ByVal encryption As String = "")
         Dim exe As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "ChatServerStandIn.exe")
-        _process = Process.Start(New ProcessStartInfo("mono", """" & exe & """ " & Port & " " & accessKey) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        _process = Process.Start(New ProcessStartInfo("mono", """" & exe & """ " & Port & " " & accessKey & " " & encryption) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         _process.StandardOutput.ReadLine()
     End Sub
 

@@ -829,7 +829,7 @@ Public Class CSConnection
 
     ''Receive from CS
     Public Shared Function File_AcceptResponse(ByVal SenderKey As String, ByVal filekey As String) As Boolean
-        Dim su As LSUser
+        Dim su As Object
         Dim fr As FileRouterLS = Nothing
         Try
             If InStr(SenderKey, "_") > 0 Then

@@ -25,12 +25,19 @@ Public Class FileRouterLS
 
     ''' <summary>
     ''' The sender is connected: opens the transfer's connection to the chat server with the
-    ''' message b, and passes the sender's data to it.
+    ''' message b, and passes the sender's data to it. When this server itself sends to a remote
+    ''' user (a kept offline file, or a log: FileName "user@host&lt;D&lt;filter"), it sends it now.
     ''' </summary>
     Public Sub File_SendStart_toCS(ByVal b() As Byte)
         Dim ax As New CSAXConnection
         ax.Send_toFromCS(b)
-        AddToConnection_AfterFromConnection(ax)
+        AddRecipient(ax)
+        If Not TypeOf _owner Is RUser Then Exit Sub
+        If InStr(FileName, "<D<") > 0 Then
+            CSConnection.SendCentralLog(LSUserFrom, Key)
+        Else
+            CSConnection.SendOfflineFileToRemote(LSUserFrom, Key)
+        End If
     End Sub
 
     ''' <summary>

@@ -148,16 +148,23 @@ Namespace BELREDOR.OMUser
         ''' Adds a recipient; the first one asks the sender to begin.
         ''' </summary>
         Public Sub AddToUser(ByVal u As User)
-            AddToConnection_AfterFromConnection(u)
-            If ConnectionInProgress Then Exit Sub
+            If ConnectionInProgress Then
+                AddRecipient(u)
+            Else
+                AddToConnection_AfterFromConnection(u)
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Adds a recipient, then asks the sender to begin.
+        ''' </summary>
+        Public Sub AddToConnection_AfterFromConnection(ByVal u As User)
+            AddRecipient(u)
             ConnectionInProgress = True
             RequestStart()
         End Sub
 
-        ''' <summary>
-        ''' Adds a recipient to a transfer whose sender is already asked for or connected.
-        ''' </summary>
-        Public Sub AddToConnection_AfterFromConnection(ByVal u As User)
+        Protected Sub AddRecipient(ByVal u As User)
             SyncLock _lock
                 _recipients.Add(u)
             End SyncLock

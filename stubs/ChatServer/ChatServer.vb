@@ -1,7 +1,8 @@
 ' Stand-in for the chat server, another program that can't be had here. It plays the chat server
 ' for link servers only: it accepts their login with the access key it was started with (others get
 ' 16 "A;"), gives each an id, tells each about the others (133, 134) and about one that leaves (19),
-' and passes on what one link server sends for another by the dest that the link server wrote.
+' and passes on what one link server sends for another by the dest that the link server wrote;
+' a sender's cancel (5 with 110) goes to the others as flag 11.
 ' For a file it pairs the two connections of one file key (38 from the recipient's link server,
 ' 36 from the sender's), tells the sender's link server with flag 9, passes the bytes through and
 ' reports the end with flag 10. It keeps no users of its own. Usage:
@@ -145,6 +146,9 @@ Module ChatServer
             Case 5
                 If dest.StartsWith("L") Then
                     SendTo(CInt(dest.Substring(1)), 5, data)
+                ElseIf data.Length > 0 AndAlso data(0) = 110 Then
+                    ' A sender's cancel: the recipients' link servers drop the transfer (flag 11).
+                    SendToOthers(from, 11, data.Skip(1).ToArray)
                 ElseIf data.Length > 0 AndAlso data(0) <> 121 Then
                     SendToOthers(from, 5, data)
                 End If
