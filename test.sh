@@ -4,7 +4,7 @@
 set -uo pipefail
 cd "$(dirname "$0")"
 need=""
-for c in mono:mono-complete mono-service:mono-complete xvfb-run:xvfb gcc:gcc microsocks:microsocks ip:iproute2; do
+for c in mono:mono-complete mono-service:mono-complete resgen:mono-complete xvfb-run:xvfb xauth:xauth gcc:gcc microsocks:microsocks ip:iproute2; do
   command -v "${c%%:*}" >/dev/null || need="$need ${c#*:}"
 done
 if [ -n "$need" ]; then

@@ -65,15 +65,23 @@ Public Class ChatServerFileTests
                        End Sub)
     End Sub
 
+    ''' <summary>
+    ''' b leaves, a keeps a file for b at ls1, and b comes back at ls2: the file is offered there.
+    ''' </summary>
+    Private Shared Function OfflineFileOffered(ByVal ls1 As ServerHost, ByVal ls2 As ServerHost, ByVal a As Client, ByVal b As Client, ByRef kept As String) As Client
+        b.Dispose()
+        a.WaitFor(ChrW(82) & "2_1;")
+        kept = FileTransferTests.UploadOfflineFile(ls1, a)
+        Dim b2 As Client = Client.Login("b", "pc", ls2.Host.Address)
+        Assert.Contains(ChrW(36) & "1_Da^doc.txt^" & Payload.Length & "^O1~2~10^id7;", b2.WaitFor("id7;"))
+        Return b2
+    End Function
+
     <Fact>
     Public Sub S12_OfflineFileForARemoteUserIsSentWhenTheUserComes()
         WithTwoServers(Sub(ls1, ls2, a, b)
-                           b.Dispose()
-                           a.WaitFor(ChrW(82) & "2_1;")
-                           Dim kept As String = FileTransferTests.UploadOfflineFile(ls1, a)
-                           Using b2 As Client = Client.Login("b", "pc", ls2.Host.Address)
-                               Dim offer As String = b2.WaitFor("id7;")
-                               Assert.Contains(ChrW(36) & "1_Da^doc.txt^" & Payload.Length & "^O1~2~10^id7;", offer)
+                           Dim kept As String = Nothing
+                           Using b2 As Client = OfflineFileOffered(ls1, ls2, a, b, kept)
                                Using download As New Client(ChrW(38) & "x|2_1|O1~2~10", ls2.Host.Address)
                                    Assert.Equal(Payload, FileTransferTests.Unframe(download.WaitFor(Payload.Substring(2400))))
                                End Using
@@ -85,11 +93,8 @@ Public Class ChatServerFileTests
     <Fact>
     Public Sub S12_CancelledOfflineFileForARemoteUserIsDropped()
         WithTwoServers(Sub(ls1, ls2, a, b)
-                           b.Dispose()
-                           a.WaitFor(ChrW(82) & "2_1;")
-                           Dim kept As String = FileTransferTests.UploadOfflineFile(ls1, a)
-                           Using b2 As Client = Client.Login("b", "pc", ls2.Host.Address)
-                               b2.WaitFor("id7;")
+                           Dim kept As String = Nothing
+                           Using b2 As Client = OfflineFileOffered(ls1, ls2, a, b, kept)
                                b2.SendFrame("L1", 5, ChrW(124) & "O1~2~10|2_1;")
                                Assert.True(LinkServerTests.WaitUntil(Function() Not File.Exists(kept)))
                            End Using

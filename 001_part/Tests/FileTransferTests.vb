@@ -49,6 +49,8 @@ Public Class FileTransferTests
             accepted.Add(New Client(ChrW(113) & "1|1_" & ids(i) & "|k1"))
         Next
         Assert.Contains(ChrW(38) & "k1;", a.WaitFor(ChrW(38) & "k1;"))
+        ' The server does not answer an accept, so the last one is given time to be taken first.
+        Threading.Thread.Sleep(300)
         Using sender As New Client(ChrW(37) & "1|k1")
             sender.WaitFor(ChrW(114) & ";")
             sender.SendRaw(Frames(Payload))

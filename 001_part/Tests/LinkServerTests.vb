@@ -82,6 +82,18 @@ Public Class LinkServerTests
     End Sub
 
     <Fact>
+    Public Sub S3_AFrameSplitAcrossReadsIsJoinedAndTwoInOneAreBothTaken()
+        Using host As New ServerHost(), a As Client = Client.Login("a"), b As Client = Client.Login("b")
+            a.SendRaw(ChrW(0) & ChrW(1) & "2" & ChrW(0) & ChrW(9) & ChrW(12) & ChrW(1) & "sp")
+            Threading.Thread.Sleep(300)
+            a.SendRaw("lit^x" & ChrW(0) & ChrW(1) & "2" & ChrW(0) & ChrW(7) & ChrW(12) & ChrW(1) & "one^x" & ChrW(0) & ChrW(1) & "2" & ChrW(0) & ChrW(7) & ChrW(12) & ChrW(1) & "two^x")
+            Assert.Contains(ChrW(1) & "split^x", b.WaitFor("split^x"))
+            Assert.Contains(ChrW(1) & "one^x", b.WaitFor("one^x"))
+            Assert.Contains(ChrW(1) & "two^x", b.WaitFor("two^x"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub S4_PresenceChangesAreStoredAndPassedOn()
         Using host As New ServerHost(), a As Client = Client.Login("a"), b As Client = Client.Login("b")
             a.SendFrame("", 6, ChrW(6) & "1_1^busy;")
@@ -109,6 +121,7 @@ Public Class LinkServerTests
                 a.SendFrame("b@pc", 17, ChrW(53) & "now^x^y^z^Da^5^6^7;")
                 Assert.Contains(ChrW(53) & "now^", b.WaitFor("now"))
             End Using
+            a.WaitFor(ChrW(3) & "1_2;")
             a.SendFrame("b@pc", 17, ChrW(53) & "later^x^y^z^Da^5^6^7;")
             Dim kept As String = Path.Combine(host.Folder, "OfflineMessages", "b@pc")
             Assert.True(WaitUntil(Function() Directory.Exists(kept) AndAlso Directory.GetFiles(kept).Length = 1))
