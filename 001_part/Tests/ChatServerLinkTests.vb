@@ -64,17 +64,24 @@ Public Class ChatServerLinkTests
     End Sub
 
     <Fact>
-    Public Sub S10_RelayedDataIsEncryptedAsTheChatServerSays()
+    Public Sub S10_S11_ALateServerGetsTheUsersAndRelayedDataIsEncrypted()
         Using hosts As New TestHosts, cs As New ChatServerHost("key1", "S")
             Dim h1 As TestHost = hosts.Hosts(0), h2 As TestHost = hosts.Hosts(1)
-            Using ls1 As New ServerHost(h1, LinkTo(h1.Gateway, "key1")), ls2 As New ServerHost(h2, LinkTo(h2.Gateway, "key1"))
-                Assert.True(LinkServerTests.WaitUntil(Function() ls1.Output.Contains("Status:Connected") AndAlso ls2.Output.Contains("Status:Connected")))
-                Using a As Client = Client.Login("a", "pc", h1.Address), b As Client = Client.Login("b", "pc", h2.Address)
-                    Assert.Contains("^StandIn^S^", a.WaitFor(ChrW(163)))
-                    a.SendFrame("", 1, ChrW(1) & "to everyone^x")
-                    Assert.Contains(ChrW(1) & "to everyone^x", b.WaitFor("to everyone"))
-                    a.SendFrame("L2", 2, ChrW(0) & ChrW(1) & "1" & ChrW(1) & "to b^x")
-                    Assert.Contains(ChrW(1) & "to b^x", b.WaitFor("to b^x"))
+            Using ls1 As New ServerHost(h1, LinkTo(h1.Gateway, "key1")), a As Client = Client.Login("a", "pc", h1.Address)
+                Assert.True(LinkServerTests.WaitUntil(Function() ls1.Output.Contains("Status:Connected")))
+                Assert.Contains("^StandIn^S^", a.WaitFor(ChrW(163)))
+                ' ls2 comes later: it hears of ls1 (133) and ls1 of it (134), and ls1 sends its users (132).
+                Using ls2 As New ServerHost(h2, LinkTo(h2.Gateway, "key1"))
+                    Assert.True(LinkServerTests.WaitUntil(Function() ls2.Output.Contains("Status:Connected")))
+                    Threading.Thread.Sleep(500)
+                    Using b As Client = Client.Login("b", "pc", h2.Address)
+                        Assert.Contains(ChrW(13) & "pc^x^a^Da^grp^online^a^b^c^d^e^f^1_1" & vbLf, b.WaitFor(ChrW(163)))
+                        Assert.Contains("^b^Db^grp^online^a^b^c^d^e^f^2_1;", a.WaitFor("2_1;"))
+                        a.SendFrame("", 1, ChrW(1) & "to everyone^x")
+                        Assert.Contains(ChrW(1) & "to everyone^x", b.WaitFor("to everyone"))
+                        a.SendFrame("L2", 2, ChrW(0) & ChrW(1) & "1" & ChrW(1) & "to b^x")
+                        Assert.Contains(ChrW(1) & "to b^x", b.WaitFor("to b^x"))
+                    End Using
                 End Using
             End Using
         End Using

@@ -183,6 +183,7 @@ namespace TorsaVo.Tests {
             Ui.Get<RadioButton>(m, "optCentral").Checked = true;
             Ui.Click(m, "btnLSReset_Click");
             Assert.True(Ui.Get<RadioButton>(m, "optLite").Checked);
+            Assert.Single(Ui.Click(m, "btnLogBrowse_Click"));
             m.Close();
         }
     }
