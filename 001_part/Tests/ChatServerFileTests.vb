@@ -9,10 +9,11 @@ Public Class ChatServerFileTests
     Private Shared ReadOnly Payload As String = FileTransferTests.Payload
 
     ''' <summary>
-    ''' Two linked servers, ls1 (chat logs on) and ls2, with a logged in at ls1 and b at ls2.
+    ''' Two linked servers, ls1 (chat logs on) and ls2, with a logged in at ls1 and b at ls2; the
+    ''' chat server's encryption, when given, is used for the data they relay.
     ''' </summary>
-    Private Shared Sub WithTwoServers(ByVal job As Action(Of ServerHost, ServerHost, Client, Client))
-        Using hosts As New TestHosts, cs As New ChatServerHost("key1")
+    Private Shared Sub WithTwoServers(ByVal job As Action(Of ServerHost, ServerHost, Client, Client), Optional ByVal encryption As String = "")
+        Using hosts As New TestHosts, cs As New ChatServerHost("key1", encryption)
             Dim logs As String = Path.Combine(Path.GetTempPath(), "vl-logs-" & Guid.NewGuid.ToString("N"))
             Directory.CreateDirectory(logs)
             Dim servers As New List(Of ServerHost)
@@ -32,21 +33,26 @@ Public Class ChatServerFileTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' a sends b a file, which b accepts and receives whole.
+    ''' </summary>
+    Private Shared Sub FileArrives(ByVal ls1 As ServerHost, ByVal ls2 As ServerHost, ByVal a As Client, ByVal b As Client)
+        a.SendFrame("_2_1|1|fk1", 8, ChrW(14) & "1_1^file.bin^" & Payload.Length & "^fk1;")
+        Assert.Contains(ChrW(14) & "1_1^file.bin^", b.WaitFor("fk1;"))
+        Using recipient As New Client(ChrW(38) & "x|2_1|fk1", ls2.Host.Address)
+            a.WaitFor(ChrW(38) & "fk1;")
+            Using sender As New Client(ChrW(36) & "1|fk1", ls1.Host.Address)
+                Threading.Thread.Sleep(300)
+                sender.SendRaw(FileTransferTests.Frames(Payload))
+                Assert.True(recipient.WaitClosed())
+                Assert.Equal(Payload, FileTransferTests.Unframe(recipient.WaitFor("")))
+            End Using
+        End Using
+    End Sub
+
     <Fact>
     Public Sub S12_FileToAUserOfAnotherServerArrives()
-        WithTwoServers(Sub(ls1, ls2, a, b)
-                           a.SendFrame("_2_1|1|fk1", 8, ChrW(14) & "1_1^file.bin^" & Payload.Length & "^fk1;")
-                           Assert.Contains(ChrW(14) & "1_1^file.bin^", b.WaitFor("fk1;"))
-                           Using recipient As New Client(ChrW(38) & "x|2_1|fk1", ls2.Host.Address)
-                               a.WaitFor(ChrW(38) & "fk1;")
-                               Using sender As New Client(ChrW(36) & "1|fk1", ls1.Host.Address)
-                                   Threading.Thread.Sleep(300)
-                                   sender.SendRaw(FileTransferTests.Frames(Payload))
-                                   Assert.True(recipient.WaitClosed())
-                                   Assert.Equal(Payload, FileTransferTests.Unframe(recipient.WaitFor("")))
-                               End Using
-                           End Using
-                       End Sub)
+        WithTwoServers(AddressOf FileArrives)
     End Sub
 
     <Fact>
@@ -101,17 +107,36 @@ Public Class ChatServerFileTests
                        End Sub)
     End Sub
 
+    ''' <summary>
+    ''' a writes to b, so a's log holds a line; b views a's log and downloads it.
+    ''' </summary>
+    Private Shared Sub RemoteLogIsDownloaded(ByVal ls1 As ServerHost, ByVal ls2 As ServerHost, ByVal a As Client, ByVal b As Client)
+        a.SendFrame("L2", 2, ChrW(0) & ChrW(1) & "1" & ChrW(1) & "logged line^x")
+        b.WaitFor("logged line")
+        Threading.Thread.Sleep(300)
+        b.SendFrame("", 15, "1_1^T^fk9;")
+        Assert.Contains(ChrW(39) & "1_1^admin.csv^", b.WaitFor("^T;"))
+        Using download As New Client(ChrW(38) & "x|2_1|fk9", ls2.Host.Address)
+            Assert.Contains("""logged line""", download.WaitFor("logged line"""))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub S12_RemoteLogIsDownloaded()
+        WithTwoServers(AddressOf RemoteLogIsDownloaded)
+    End Sub
+
+    ''' <summary>
+    ''' With the chat server's custom key (issue 11): a file and a log cross, and a later event (82) still
+    ''' comes through.
+    ''' </summary>
+    <Fact>
+    Public Sub S12_WithACustomKeyFilesAndLogsCrossAndLaterEventsArrive()
         WithTwoServers(Sub(ls1, ls2, a, b)
-                           a.SendFrame("L2", 2, ChrW(0) & ChrW(1) & "1" & ChrW(1) & "logged line^x")
-                           b.WaitFor("logged line")
-                           Threading.Thread.Sleep(300)
-                           b.SendFrame("", 15, "1_1^T^fk9;")
-                           Assert.Contains(ChrW(39) & "1_1^admin.csv^", b.WaitFor("^T;"))
-                           Using download As New Client(ChrW(38) & "x|2_1|fk9", ls2.Host.Address)
-                               Assert.Contains("""logged line""", download.WaitFor("logged line"""))
-                           End Using
-                       End Sub)
+                           FileArrives(ls1, ls2, a, b)
+                           RemoteLogIsDownloaded(ls1, ls2, a, b)
+                           b.Dispose()
+                           Assert.Contains(ChrW(82) & "2_1;", a.WaitFor(ChrW(82) & "2_1;"))
+                       End Sub, "X_custom")
     End Sub
 End Class

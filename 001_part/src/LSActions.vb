@@ -60,7 +60,7 @@ Public Class LSActions
 
                 Case 8, 23
                     Dim tempData() As String = dest.Split(New Char() {CChar("|")})
-                    SendFileRequest(CUser, flag, tempData(0), EncToByte(bdata), tempData(1), tempData(2), AddressOf SendToFileSender, flag = 23)
+                    SendFileRequest(CUser, flag, tempData(0), bdata, tempData(1), tempData(2), AddressOf SendToFileSender, flag = 23)
 
                 Case 12
                     SendtoUser(CInt(dest), bdata)
@@ -607,7 +607,7 @@ Public Class LSActions
 
             objfile_router.RecipientCount = 1
 
-            gCSCon.SendToCS(flag, toUserKeys & "|" & FileSenderLSUserId & "|" + fileKey, bData)
+            gCSCon.SendToCS(flag, toUserKeys & "|" & FileSenderLSUserId & "|" + fileKey, EncToByte(bData))
         Catch ex As Exception
 
         End Try
@@ -734,7 +734,7 @@ Public Class LSActions
             If InStr(useridhostname, "_") > 0 And InStr(useridhostname, "@") > 0 Then
                 Dim splitServer() As String = Split(useridhostname, "_")
                 If LSUserCollection.CheckRemoteUserExists(splitServer(0)) = True Then
-                    gCSCon.SendToCS(15, "L" & splitServer(0), data & "^" & user.L_Id & "_" & user.User_Id & ";")
+                    gCSCon.SendToCS(15, "L" & splitServer(0), EncToByte(data & "^" & user.L_Id & "_" & user.User_Id & ";"))
                 Else
                     user.Send(Convert.ToChar(25).ToString())
                 End If
@@ -743,7 +743,7 @@ Public Class LSActions
                 filename = useridhostname + ".csv"
             Else
                 If InStr(useridhostname, "_") > 0 And Not Split(useridhostname, "_")(0) = gLINKSERVERID Then
-                    gCSCon.SendToCS(15, "L" & Split(useridhostname, "_")(0), data & "^" & user.L_Id & "_" & user.User_Id & ";")
+                    gCSCon.SendToCS(15, "L" & Split(useridhostname, "_")(0), EncToByte(data & "^" & user.L_Id & "_" & user.User_Id & ";"))
                     Exit Function
                 End If
                 objUser = CType(LSUserCollection.GetUser(CInt(useridhostname)), LSUser)

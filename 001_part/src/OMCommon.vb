@@ -120,7 +120,7 @@ Namespace BELREDOR.OMCommon
                 Using aes As Aes = Aes.Create, t As ICryptoTransform = aes.CreateDecryptor(_key, _iv)
                     Return t.TransformFinalBlock(b, 0, b.Length)
                 End Using
-            Catch ex As CryptographicException
+            Catch ex As Exception
                 Return New Byte() {0}
             End Try
         End Function
