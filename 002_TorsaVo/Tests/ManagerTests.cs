@@ -79,6 +79,21 @@ namespace TorsaVo.Tests {
         }
 
         [Fact]
+        public void M1_M2_M5_ARunningServiceIsShownRunningUnderAToolbarInView() {
+            Sc("create VeldaLorLS binPath= " + Path.Combine(Folder, "VeldaLorServerService.exe"));
+            Sc("start VeldaLorLS");
+            Main m = Ui.Open();
+            Assert.Equal("Running", Ui.Get<ListView>(m, "lstView").Items[0].SubItems[1].Text);
+            Assert.True(Ui.Get<ToolStripButton>(m, "tsbStop").Enabled);
+            ToolStripItem ls = Ui.Get<ToolStripLabel>(m, "ToolStripLSStatus");
+            Assert.True(Ui.PumpUntil(() => ls.Text == "VeldaLor Server Status: Running"), ls.Text);
+            ToolStrip bar = Ui.Get<ToolStrip>(m, "tStrip");
+            Assert.True(bar.Parent.ClientRectangle.Contains(bar.Bounds), bar.Bounds + " in " + bar.Parent.ClientRectangle);
+            Assert.Equal(ToolStripItemPlacement.Main, ls.Placement);
+            m.Close();
+        }
+
+        [Fact]
         public void M2_MissingServiceProgramIsReported() {
             string exe = Path.Combine(Folder, "VeldaLorServerService.exe");
             File.Move(exe, exe + ".aside");

@@ -40,6 +40,12 @@ namespace TorsaVo {
             // to the service.
             this._refreshInterval = 600000;
             InitializeComponent();
+            // Mono's ToolStripPanel, left to size itself, keeps to one row and hides the toolbar
+            // under the menu; fixed, it takes the height of its rows. Its rows size a toolbar
+            // only when they are laid out, so the toolbar spans its row to leave room for the
+            // status texts that come later.
+            this.ToolStripContainer.TopToolStripPanel.AutoSize = false;
+            this.tStrip.Stretch = true;
         }
 
         /// <summary>

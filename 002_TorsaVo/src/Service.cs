@@ -28,7 +28,7 @@ namespace TorsaVo {
             Sc("delete " + serviceName, out _);
         }
 
-        private static int Sc(string arguments, out string output) {
+        internal static int Sc(string arguments, out string output) {
             var psi = new ProcessStartInfo("sc", arguments) {
                 UseShellExecute = false,
                 CreateNoWindow = true,
