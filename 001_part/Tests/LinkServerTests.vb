@@ -122,6 +122,8 @@ Public Class LinkServerTests
                 Assert.Contains(ChrW(53) & "now^", b.WaitFor("now"))
             End Using
             a.WaitFor(ChrW(3) & "1_2;")
+            ' The others hear of b's leaving just before the server drops b from its users.
+            Threading.Thread.Sleep(300)
             a.SendFrame("b@pc", 17, ChrW(53) & "later^x^y^z^Da^5^6^7;")
             Dim kept As String = Path.Combine(host.Folder, "OfflineMessages", "b@pc")
             Assert.True(WaitUntil(Function() Directory.Exists(kept) AndAlso Directory.GetFiles(kept).Length = 1))
