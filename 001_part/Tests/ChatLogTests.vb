@@ -35,6 +35,10 @@ Public Class ChatLogTests
             End Using
 
             Dim day As String = Path.Combine(logs, Now.ToString("yyyyMMdd"), "b@pc.csv")
+            ' A download that no view asked for is refused.
+            Using unasked As New Client(ChrW(119) & "2|T;")
+                Assert.Equal("Transfer failed!", unasked.WaitFor("!"))
+            End Using
             b.Clear()
             b.SendFrame("", 15, "2^T^fk9;")
             Dim size As Long = 25 + New FileInfo(day).Length
@@ -46,6 +50,7 @@ Public Class ChatLogTests
                 Assert.Equal(size + 10, got.Length)
             End Using
 
+            b.SendFrame("", 5, ChrW(120) & "1|A;")
             b.SendFrame("", 5, ChrW(120) & "2|A;")
             Assert.True(LinkServerTests.WaitUntil(Function() Not File.Exists(day)))
             Assert.True(File.Exists(Path.Combine(logs, Now.ToString("yyyyMMdd"), "a@pc.csv")))

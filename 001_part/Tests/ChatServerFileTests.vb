@@ -58,8 +58,9 @@ Public Class ChatServerFileTests
     <Fact>
     Public Sub S12_SendersCancelCleansUpBothServers()
         WithTwoServers(Sub(ls1, ls2, a, b)
-                           a.SendFrame("_2_1|1|fk1", 8, ChrW(14) & "1_1^file.bin^" & Payload.Length & "^fk1;")
-                           b.WaitFor("fk1;")
+                           ' The first id listed (9) is no user of ls2: b still gets the request.
+                           a.SendFrame("_2_9,1|1|fk1", 8, ChrW(14) & "1_1^file.bin^" & Payload.Length & "^fk1;")
+                           Assert.Contains("file.bin", b.WaitFor("fk1;"))
                            Using recipient As New Client(ChrW(38) & "x|2_1|fk1", ls2.Host.Address)
                                a.WaitFor(ChrW(38) & "fk1;")
                                a.SendFrame("", 5, ChrW(110) & "fk1;")

@@ -110,6 +110,10 @@ Public Class ChatServerLinkTests
                         Assert.Contains(ChrW(1) & "to everyone^x", b.WaitFor("to everyone"))
                         a.SendFrame("L2", 2, ChrW(0) & ChrW(1) & "1" & ChrW(1) & "to b^x")
                         Assert.Contains(ChrW(1) & "to b^x", b.WaitFor("to b^x"))
+                        ' What comes from the chat server is handled in its order.
+                        Dim many As IEnumerable(Of Integer) = Enumerable.Range(10, 40)
+                        a.SendRaw(String.Concat(many.Select(Function(i) Client.Frame("L2", 2, ChrW(0) & ChrW(1) & "1" & ChrW(1) & "n" & i & "^x"))))
+                        Assert.Contains(String.Concat(many.Select(Function(i) ChrW(1) & "n" & i & "^x")), b.WaitFor("n49^x"))
 
                         a.SendFrame("c@pc", 17, ChrW(53) & "for c^x^y^z^Da^5^6^7;")
                         Threading.Thread.Sleep(500)

@@ -30,12 +30,16 @@ Public Class Client
         _tcp.GetStream.Write(b, 0, b.Length)
     End Sub
 
+    Public Sub SendFrame(ByVal dest As String, ByVal flag As Integer, ByVal data As String)
+        SendRaw(Frame(dest, flag, data))
+    End Sub
+
     ''' <summary>
     ''' One frame: [2-byte dest length][dest][2-byte frame length][flag][data].
     ''' </summary>
-    Public Sub SendFrame(ByVal dest As String, ByVal flag As Integer, ByVal data As String)
-        SendRaw(ChrW(dest.Length \ 256) & ChrW(dest.Length Mod 256) & dest & ChrW((data.Length + 1) \ 256) & ChrW((data.Length + 1) Mod 256) & ChrW(flag) & data)
-    End Sub
+    Public Shared Function Frame(ByVal dest As String, ByVal flag As Integer, ByVal data As String) As String
+        Return ChrW(dest.Length \ 256) & ChrW(dest.Length Mod 256) & dest & ChrW((data.Length + 1) \ 256) & ChrW((data.Length + 1) Mod 256) & ChrW(flag) & data
+    End Function
 
     ''' <summary>
     ''' Everything received so far, waiting until it holds text (or the time is up).

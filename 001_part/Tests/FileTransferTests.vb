@@ -128,7 +128,9 @@ Public Class FileTransferTests
     <Fact>
     Public Sub S7_OfflineFileReachesTheAddresseeAtTheNextLogin()
         Using host As New ServerHost(), a As Client = Client.Login("a")
+            a.SendFrame("..\x", 18, ChrW(18) & "x^F@D@id8@D@doc.txt^10^ok2")
             Dim kept As String = UploadOfflineFile(host, a)
+            Assert.False(Directory.Exists(Path.Combine(host.Folder, "x")))
             Using b As Client = Client.Login("b")
                 Dim offer As String = b.WaitFor("id7;")
                 Assert.Contains(ChrW(36) & "1_Da^doc.txt^" & Payload.Length & "^O1~1~20^id7;", offer)

@@ -90,6 +90,15 @@ Public Class LinkServerTests
             Assert.Contains(ChrW(1) & "split^x", b.WaitFor("split^x"))
             Assert.Contains(ChrW(1) & "one^x", b.WaitFor("one^x"))
             Assert.Contains(ChrW(1) & "two^x", b.WaitFor("two^x"))
+            ' Many frames in one read keep their order, and a frame over 2 KB may come in two reads.
+            Dim many As IEnumerable(Of Integer) = Enumerable.Range(10, 40)
+            a.SendRaw(String.Concat(many.Select(Function(i) Client.Frame("2", 12, ChrW(1) & "n" & i & "^x"))))
+            Assert.Contains(String.Concat(many.Select(Function(i) ChrW(1) & "n" & i & "^x")), b.WaitFor("n49^x"))
+            Dim big As String = Client.Frame("2", 12, ChrW(1) & New String("b"c, 3000) & "^x")
+            a.SendRaw(big.Substring(0, 2500))
+            Threading.Thread.Sleep(300)
+            a.SendRaw(big.Substring(2500))
+            Assert.Contains(ChrW(1) & New String("b"c, 3000) & "^x", b.WaitFor("b^x"))
         End Using
     End Sub
 
@@ -98,11 +107,8 @@ Public Class LinkServerTests
         Using host As New ServerHost(), a As Client = Client.Login("a"), b As Client = Client.Login("b")
             a.SendFrame("", 6, ChrW(6) & "1_1^busy;")
             Assert.Contains(ChrW(6) & "1_1^busy;", b.WaitFor("busy"))
-            ' Frames are handled in parallel, so each change waits for the one before.
             a.SendFrame("", 6, ChrW(8) & "1_1^Alice Smith;")
-            b.WaitFor("Smith")
             a.SendFrame("", 6, ChrW(54) & "1_1^Sales;")
-            b.WaitFor("Sales")
             a.SendFrame("", 6, ChrW(10) & "1_1^at lunch;")
             b.WaitFor("at lunch")
             Using c As Client = Client.Login("c")
@@ -124,6 +130,7 @@ Public Class LinkServerTests
             a.WaitFor(ChrW(3) & "1_2;")
             ' The others hear of b's leaving just before the server drops b from its users.
             Threading.Thread.Sleep(300)
+            a.SendFrame("..\x@pc", 17, ChrW(53) & "astray^x^y^z^Da^5^6^7;")
             a.SendFrame("b@pc", 17, ChrW(53) & "later^x^y^z^Da^5^6^7;")
             Dim kept As String = Path.Combine(host.Folder, "OfflineMessages", "b@pc")
             Assert.True(WaitUntil(Function() Directory.Exists(kept) AndAlso Directory.GetFiles(kept).Length = 1))
@@ -131,6 +138,7 @@ Public Class LinkServerTests
                 Assert.Contains(ChrW(53) & "later^", b.WaitFor("later"))
             End Using
             Assert.True(WaitUntil(Function() Not Directory.Exists(kept)))
+            Assert.False(Directory.Exists(Path.Combine(host.Folder, "x@pc")))
         End Using
     End Sub
 End Class

@@ -38,7 +38,9 @@ Public Class CSConnection
 
         If Not (MyBase.Connect()) Then
             RaiseEvent ChatServer_StatusChange(CS_Status.CONNECTION_FAILED, "")
+            Return False
         End If
+        Return True
     End Function
 
     Protected Overrides Sub ServerConnected(ByVal sender As Object)
@@ -151,7 +153,7 @@ Public Class CSConnection
                         'flag ok
                 End Select
 
-                ThreadPool.QueueUserWorkItem(AddressOf PData, rMsg)
+                PData(rMsg)
 
                 If bLen = UBound(_received) + 1 Then
                     _received = Nothing
@@ -169,7 +171,7 @@ Public Class CSConnection
 
     Private Function ValidData() As Boolean
         Try
-            If _received.Length > 2048 Then
+            If _received.Length > 2 + Short.MaxValue Then
                 _received = Nothing
             End If
         Catch
@@ -180,12 +182,13 @@ Public Class CSConnection
         ProcessData(m.flag, m.dest, m.data)
     End Sub
 
-    Public Sub SendToCS(ByVal cmd As Int16, ByVal dest As String, ByVal msg() As Byte)
+    Public Function SendToCS(ByVal cmd As Int16, ByVal dest As String, ByVal msg() As Byte) As Boolean
         Try
             Send(CSPack(cmd, dest, msg))
+            Return True
         Catch
         End Try
-    End Sub
+    End Function
 
     Public Sub SendToCS(ByVal cmd As Int16, ByVal dest As String, ByVal msg As String)
         Try
@@ -200,7 +203,7 @@ Public Class CSConnection
             Return
         End If
         Dim sData As String = BytesToString(gPack.UnPack(bdata))
-        Dim cmd As Int16 = Left(sData, 1)
+        Dim cmd As Int16 = Convert.ToInt32(Convert.ToChar(Left(sData, 1)))
         Dim ldata As String = sData.Substring(1)
         Select Case cmd
             Case 18
@@ -816,7 +819,7 @@ Public Class CSConnection
                 Dim userlist() As String = dest.Split(",")
                 fr.RecipientCount = userlist.Length
                 For i As Integer = LBound(userlist) To UBound(userlist)
-                    GetUser(userlist(i)).Send(msgToCol)
+                    SendtoSingleUser(userlist(i), msg)
                 Next
             Else
                 SendGroupMsg(msgToCol)
@@ -1000,7 +1003,7 @@ Public Class CSConnection
             If Not GetOfflineUserDirectory(uhName, u.Display_Name, path) Then Return
             paths = Split(path, vbLf)
             For Each path In paths
-                If Not System.IO.Directory.Exists(path) Then Return
+                If Not System.IO.Directory.Exists(path) Then Continue For
                 hasFile = False
                 If System.IO.Directory.Exists(path & "\File") Then
                     Dim objFolder As System.IO.DirectoryInfo = New System.IO.DirectoryInfo(path & "\File")
@@ -1063,9 +1066,9 @@ Public Class CSConnection
                     ReDim b(size - 1)
                     fs.Read(b, 0, size)
                     If u.L_Id = 0 Then
-                        gCSCon.SendToCS(2, "K" & u.User_Id, EncToByte(b))
+                        If Not gCSCon.SendToCS(2, "K" & u.User_Id, EncToByte(b)) Then Return
                     Else
-                        gCSCon.SendToCS(2, "L" & u.L_Id, EncToByte(LSPack(u.User_Id, b)))
+                        If Not gCSCon.SendToCS(2, "L" & u.L_Id, EncToByte(LSPack(u.User_Id, b))) Then Return
                     End If
                 End If
             End Using
@@ -1130,6 +1133,8 @@ Public Class CSConnection
                     End Using
                 End Using
             Catch
+                ' The file is kept for the next time the user comes.
+                Throw
             End Try
 
             If System.IO.File.Exists(FPath) Then System.IO.File.Delete(FPath)
@@ -1202,7 +1207,7 @@ Public Class CSConnection
                 End If
             End If
 
-            If dest.IndexOfAny(System.IO.Path.GetInvalidFileNameChars()) >= 0 Then
+            If Not IsPlainFileName(dest) Then
                 dest = String.Empty
                 logName = String.Empty
             End If

@@ -6,6 +6,8 @@ Imports BELREDOR.OMUser.FileRouter
 
 Public Class LSActions
     Private Shared ReadOnly _lock As New Object
+    ' "user|option" of each view (118) sent and not downloaded yet; each download (119) takes one.
+    Private Shared ReadOnly _viewLogGrants As New List(Of String)
 #Region "LinkServer To Process"
 
     Public Shared Sub ProcessAnonymousData(ByVal uConnection As OMConnection, ByVal b As Byte())
@@ -376,14 +378,15 @@ Public Class LSActions
         End Try
     End Function
 
-    Private Shared Sub SendtoUser(ByVal key As Integer, ByVal data() As Byte)
+    Private Shared Function SendtoUser(ByVal key As Integer, ByVal data() As Byte) As Boolean
         Try
-            If LSUserCollection.CheckUserExists(key) = False Then Exit Sub
+            If LSUserCollection.CheckUserExists(key) = False Then Return False
             LSUserCollection.GetUser(key).Send(data)
+            Return True
         Catch ex As Exception
 
         End Try
-    End Sub
+    End Function
 
     Private Shared Sub SendtoMultiUsers(ByVal strUsers As String, ByVal data() As Byte)
         Dim TempCon As User
@@ -812,12 +815,16 @@ Public Class LSActions
 
             If csvlen > 0 Then
                 msg = Convert.ToChar(118) + useridhostname + "^" + "admin.csv" + "^" + csvlen.ToString() + "^" + dw(2) + "^" + option_type
+                SyncLock _viewLogGrants
+                    _viewLogGrants.Add(useridhostname + "|" + option_type)
+                End SyncLock
                 user.Send(msg)
             Else
                 user.Send(Convert.ToChar(25))
             End If
             Return True
         Catch ex As Exception
+            user.Send(Convert.ToChar(25))
         End Try
     End Function
 
@@ -830,6 +837,7 @@ Public Class LSActions
 
             Dim graddress As String
             Dim filename As String
+            If CInt(useridhostname) <> user.User_Id Then Return False
             objUser = CType(LSUserCollection.GetUser(CInt(useridhostname)), LSUser)
             If Not (objUser Is Nothing) Then
                 filename = objUser.User_Name + "@" + objUser.Host_Name + ".csv"
@@ -892,7 +900,7 @@ Public Class LSActions
                 filename = objUser.User_Name + "@" + objUser.Host_Name + ".csv"
             End If
 
-            If Not IsPlainFileName(filename) Then
+            If Not IsPlainFileName(filename) OrElse Not TakeViewLogGrant(useridhostname + "|" + option_type) Then
                 uConnection.Send("Transfer failed!")
                 uConnection.CloseConnection()
                 AnonymousConnections.Remove(uConnection.AnonymousConnectionId)
@@ -975,12 +983,19 @@ Public Class LSActions
         End Try
     End Function
 
-    Private Shared Function IsPlainFileName(ByVal name As String) As Boolean
+    Friend Shared Function IsPlainFileName(ByVal name As String) As Boolean
         If String.IsNullOrEmpty(name) Then Return False
         If name.IndexOfAny(IO.Path.GetInvalidFileNameChars()) >= 0 Then Return False
-        If name.IndexOf(IO.Path.DirectorySeparatorChar) >= 0 Or name.IndexOf(IO.Path.AltDirectorySeparatorChar) >= 0 Then Return False
+        ' The paths are joined with "\", which is a separator wherever the server runs.
+        If name.IndexOf(IO.Path.DirectorySeparatorChar) >= 0 Or name.IndexOf(IO.Path.AltDirectorySeparatorChar) >= 0 Or name.IndexOf("\"c) >= 0 Then Return False
         If name = "." Or name = ".." Then Return False
         Return String.Equals(IO.Path.GetFileName(name), name, StringComparison.Ordinal)
+    End Function
+
+    Private Shared Function TakeViewLogGrant(ByVal key As String) As Boolean
+        SyncLock _viewLogGrants
+            Return _viewLogGrants.Remove(key)
+        End SyncLock
     End Function
 
 
@@ -1004,7 +1019,7 @@ Public Class LSActions
                 temp_toUserKeys = toUserKeys.Split(New Char() {CChar(",")})
                 objfile_router.RecipientCount = temp_toUserKeys.Length
                 For temp_tokey = LBound(temp_toUserKeys) To UBound(temp_toUserKeys)
-                    LSUserCollection.GetUser(CInt(temp_toUserKeys(temp_tokey))).Send(data)
+                    SendtoUser(CInt(temp_toUserKeys(temp_tokey)), data)
                 Next
             Else
                 Dim AllUsers() As User = LSUserCollection.GetUsers
@@ -1173,6 +1188,7 @@ Public Class LSActions
 
     Private Shared Sub SaveOfflineMsg(ByVal userNamehostName As String, ByVal msg() As Byte)
         Try
+            If Not IsPlainFileName(userNamehostName) Then Exit Sub
             SyncLock _lock
                 Dim udPath As String = gOFFLINEPATH + "\" + userNamehostName
                 If System.IO.Directory.Exists(udPath) = False Then
@@ -1185,7 +1201,7 @@ Public Class LSActions
                 End Using
             End SyncLock
         Catch ex As Exception
-
+            AppendFile("*** Error in SaveOfflineMsg: " + ex.Message)
         End Try
     End Sub
 
@@ -1285,7 +1301,7 @@ Public Class LSActions
                         Else
                             suhname = dw(7)
                         End If
-                        SendtoUser(u.User_Id, msg)
+                        If Not SendtoUser(u.User_Id, msg) Then Exit Sub
                         If dw.Length <> 5 Then ChatLog(u.User_Name + "@" + u.Host_Name, suhname, u.Display_Name, dw(0))
                     End If
                 Finally
@@ -1305,6 +1321,7 @@ Public Class LSActions
         Try
             Dim dataString() As String = BytesToString(data).Split(New Char() {CChar("^")})
             Dim fileKey As String = dataString(3)
+            If Not IsPlainFileName(toUserKey) Or Not IsPlainFileName(user.Display_Name + "@D@" + dataString(1)) Then Exit Sub
             Dim objfile_router As New FileRouter(user, fileKey, RequestSenderDelegate)
             If Not System.IO.Directory.Exists(gOFFLINEPATH + "\" + toUserKey + "\File") Then
                 System.IO.Directory.CreateDirectory(gOFFLINEPATH + "\" + toUserKey + "\File")
@@ -1365,7 +1382,8 @@ Public Class LSActions
                         End Using
                     End Using
                 Catch Ex As Exception
-
+                    ' The file is kept for the next login.
+                    Throw
                 End Try
 
                 If System.IO.File.Exists(tFileName) Then System.IO.File.Delete(tFileName)

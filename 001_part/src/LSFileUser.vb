@@ -31,7 +31,7 @@ Public Class LSFileUser
 
 
             SyncLock _lock
-                Using sw = System.IO.File.AppendText("E:\logs\omls_" & User_Id & "_" & Now.ToString("yyyyMMddHHss") & ".txt")
+                Using sw = System.IO.File.AppendText("E:\logs\omls_" & User_Id & "_" & Now.ToString("yyyyMMddHH") & ".txt")
                     sw.WriteLine(Now.ToString("HH:mm:ss") & vbTab & ftMode)
 
                     sw.Flush()

@@ -5,7 +5,7 @@ Imports System.Threading
 
 ''' <summary>
 ''' A connected local client. Incoming bytes are reassembled into frames, and each frame is handed
-''' to LSActions on the thread pool.
+''' to LSActions in the order it came.
 ''' </summary>
 Public Class LSUser
     Inherits User
@@ -216,9 +216,7 @@ Public Class LSUser
                 lsMsg.data = data
                 lsMsg.lUser = Me
 
-                ' Frames run concurrently on the pool, so two frames from the same user may be
-                ' processed in either order.
-                System.Threading.ThreadPool.QueueUserWorkItem(AddressOf ProcessData, lsMsg)
+                ProcessData(lsMsg)
                 ' Only flags 2, 3, 12 and 13 with an action byte of 1, 52, 53, 58 or 60 are
                 ' logged. For an "L" dest the action byte follows a 2-byte-length relay id. For
                 ' example, an id length of 3 puts it at index 5. Otherwise it is data(0).
@@ -268,12 +266,12 @@ Public Class LSUser
     End Sub
 
     ''' <summary>
-    ''' Incomplete data is kept only while it is under 2048 bytes. At 2048 or more it is logged and
-    ''' discarded. A Nothing buffer throws, and that is swallowed.
+    ''' Incomplete data is kept while it may still be one frame (2 + 65535 + 2 + 65535 bytes at
+    ''' most). Beyond that it is logged and discarded. A Nothing buffer throws, and that is swallowed.
     ''' </summary>
     Private Sub ValidData()
         Try
-            If _received.Length >= 2048 Then
+            If _received.Length > 4 + 2 * CInt(UInt16.MaxValue) Then
                 BELREDOR.OMCommon.AppendFile("LSUser.ValidData():" & _received.Length)
                 _received = Nothing
             End If

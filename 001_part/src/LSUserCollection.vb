@@ -81,6 +81,7 @@ Public Class LSUserCollection
     End Function
     Public Shared Sub RemoveAllRemoteUsers()
         _rusers.Clear()
+        _hasRUsers = False
     End Sub
     ''' <summary>
     ''' Local users only get their connection closed, while remote users are disposed; each failure
@@ -102,6 +103,8 @@ Public Class LSUserCollection
             Next
             _users.Clear()
             _rusers.Clear()
+            _hasUsers = False
+            _hasRUsers = False
         Catch ex As Exception
         End Try
     End Sub

@@ -101,8 +101,8 @@ Friend Class MainListener
                 modCommon.gNETWORKADDR = "ALL"
             End If
 
-            ' Every received frame is queued on the pool, so at most 32 frames are processed at
-            ' once and the rest wait.
+            ' At most 32 work items of the pool (offline messages, logs) run at once and the rest
+            ' wait.
             System.Threading.ThreadPool.SetMinThreads(4, 4)
             System.Threading.ThreadPool.SetMaxThreads(32, 32)
 
@@ -350,9 +350,9 @@ Friend Class MainListener
         Try
             Dim msg() As Byte = StringToBytes(Convert.ToChar(18))
 
-            Dim udpClient As System.Net.Sockets.UdpClient = New System.Net.Sockets.UdpClient()
-            udpClient.Send(msg, msg.Length, ConfigOpt.GetOption("BroadcastIP", "255.255.255.255"), 14110)
-            udpClient.Close()
+            Using udpClient As System.Net.Sockets.UdpClient = New System.Net.Sockets.UdpClient()
+                udpClient.Send(msg, msg.Length, ConfigOpt.GetOption("BroadcastIP", "255.255.255.255"), 14110)
+            End Using
 
         Catch ex As Exception
             System.Console.WriteLine("***Error in BroadCastLSConnect:" & ex.Message)
