@@ -426,6 +426,7 @@ namespace TorsaVo {
                     // never overlap.
                     if (!this._pipeThread.IsAlive) {
                         this._pipeThread = new Thread(new ThreadStart(PipeServer));
+                        this._pipeThread.IsBackground = true;
                         this._pipeThread.Start();
                     }
                 }
