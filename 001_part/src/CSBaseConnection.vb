@@ -14,7 +14,7 @@ Public MustInherit Class CSBaseConnection
     Protected _received() As Byte
 
     ''' <summary>
-    ''' Connects in the background; ServerConnected or OnServerErrorConnecttion follows.
+    ''' Connects in the background; ServerConnected or OnServerErrorConnection follows.
     ''' </summary>
     Public Overridable Function Connect() As Boolean
         Dim t As New Thread(AddressOf ConnectToServer)
@@ -28,7 +28,7 @@ Public MustInherit Class CSBaseConnection
         Try
             s = OpenSocket()
         Catch ex As SocketException
-            OnServerErrorConnecttion(Me, New SocketAsyncEventArgs With {.SocketError = ex.SocketErrorCode})
+            OnServerErrorConnection(Me, New SocketAsyncEventArgs With {.SocketError = ex.SocketErrorCode})
             Exit Sub
         End Try
         _received = Nothing
@@ -40,7 +40,7 @@ Public MustInherit Class CSBaseConnection
 
     Protected MustOverride Sub ServerConnected(ByVal sender As Object)
     Protected MustOverride Sub OnReceived_Anonymous(ByVal s As OMConnection, ByVal b() As Byte)
-    Protected MustOverride Sub OnServerErrorConnecttion(ByVal s As Object, ByVal e As EventArgs)
+    Protected MustOverride Sub OnServerErrorConnection(ByVal s As Object, ByVal e As EventArgs)
 
     ''' <summary>
     ''' A connected socket to the chat server; failures throw SocketException.

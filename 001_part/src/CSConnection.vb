@@ -61,7 +61,7 @@ Public Class CSConnection
         ProcessAnonymousData(b)
     End Sub
 
-    Protected Overrides Sub OnServerErrorConnecttion(ByVal s As Object, ByVal e As EventArgs)
+    Protected Overrides Sub OnServerErrorConnection(ByVal s As Object, ByVal e As EventArgs)
         RaiseEvent ChatServer_StatusChange(CS_Status.CONNECTION_FAILED, CType(e, System.Net.Sockets.SocketAsyncEventArgs).SocketError.ToString)
     End Sub
 
@@ -89,40 +89,39 @@ Public Class CSConnection
 
             While True
                 Dim rMsg As CSMessage = New CSMessage
-                Dim bLen As Short
+                Dim nIndex As Short
 
-                bLen = LBound(_received)
-                Dim fullLen As Short = _received(bLen) * 256 Or _received(bLen + 1)
-                bLen += 2
-                rMsg.flag = _received(bLen)
-                bLen += 1
+                nIndex = LBound(_received)
+                Dim fullLen As Short = _received(nIndex) * 256 Or _received(nIndex + 1)
+                nIndex += 2
+                rMsg.flag = _received(nIndex)
+                nIndex += 1
 
                 Dim newLen As Short
                 newLen = fullLen - 1
                 Dim newdata(newLen - 1) As Byte
-                Buffer.BlockCopy(_received, bLen, newdata, 0, newLen)
-                bLen += newLen
+                Buffer.BlockCopy(_received, nIndex, newdata, 0, newLen)
+                nIndex += newLen
                 rMsg.data = newdata
 
                 Dim x As Short = 0
                 Select Case rMsg.flag
                     Case 1, 3, 15
-                        rMsg.data = EncByteToString(newdata)
+                        rMsg.data = DecToByte(newdata)
                         If rMsg.data.Length = 1 Then
                             _received = Nothing
                             Exit Try
                         End If
                     Case 8, 23
-                        Dim bTemp() As Byte = newdata
-                        Dim destLen As Short = (CInt(bTemp(x)) * 256 + bTemp(x + 1))
+                        Dim destLen As Short = (CInt(newdata(x)) * 256 + newdata(x + 1))
                         x += 2
-                        rMsg.dest = System.Text.Encoding.GetEncoding("ISO-8859-1").GetString(bTemp, x, destLen)
+                        rMsg.dest = System.Text.Encoding.GetEncoding("ISO-8859-1").GetString(newdata, x, destLen)
                         x += destLen
                         newLen = newLen - destLen - 2 'Because of begining after 2
 
                         Dim cData(newLen - 1) As Byte
-                        Buffer.BlockCopy(bTemp, x, cData, 0, newLen)
-                        rMsg.data = EncByteToString(cData)
+                        Buffer.BlockCopy(newdata, x, cData, 0, newLen)
+                        rMsg.data = DecToByte(cData)
                         If rMsg.data.Length = 1 Then
                             _received = Nothing
                             Exit Try
@@ -130,7 +129,7 @@ Public Class CSConnection
                     Case 2, 9, 10
                         Dim bData1() As Byte
                         If rMsg.flag = 2 Then
-                            bData1 = EncByteToString(newdata)
+                            bData1 = DecToByte(newdata)
                             If bData1.Length = 1 Then
                                 _received = Nothing
                                 Exit Try
@@ -153,14 +152,14 @@ Public Class CSConnection
                         'flag ok
                 End Select
 
-                PData(rMsg)
+                ProcessData(rMsg)
 
-                If bLen = UBound(_received) + 1 Then
+                If nIndex = UBound(_received) + 1 Then
                     _received = Nothing
                     Exit While
                 Else
-                    Dim cacheDatas(UBound(_received) - bLen) As Byte
-                    Buffer.BlockCopy(_received, bLen, cacheDatas, 0, _received.Length - bLen)
+                    Dim cacheDatas(UBound(_received) - nIndex) As Byte
+                    Buffer.BlockCopy(_received, nIndex, cacheDatas, 0, _received.Length - nIndex)
                     _received = cacheDatas
                 End If
             End While
@@ -178,7 +177,7 @@ Public Class CSConnection
         End Try
     End Function
 
-    Private Sub PData(ByVal m As CSMessage)
+    Private Sub ProcessData(ByVal m As CSMessage)
         ProcessData(m.flag, m.dest, m.data)
     End Sub
 
@@ -229,9 +228,8 @@ Public Class CSConnection
             If gTrace Then
                 Console.WriteLine("PD-CS: " & flag & " - " & dest & " - " & BytesToString(bdata))
             End If
-            Dim flags As Integer = flag
 
-            Select Case flags
+            Select Case flag
                 Case 1
                     SendGroupMsg(bdata)
 
@@ -251,7 +249,7 @@ Public Class CSConnection
                     File_AcceptResponse(dest, BytesToString(bdata))
 
                 Case 8, 23
-                    SendFileRequest(dest, bdata, (flags = 23))
+                    SendFileRequest(dest, bdata, (flag = 23))
 
                 Case 10
                     File_Transfer_Done(dest, BytesToString(bdata))
@@ -284,13 +282,13 @@ Public Class CSConnection
                         Select Case mds(3)
                             Case "C" 'No encrypt
                             Case "S" 'Use Server Key
-                                EncryptType = mds("3")
+                                EncryptType = mds(3)
                                 CustomEncryptKey = "PLACEHOLDER_SERVER_KEY"
                                 gMyPack = New Packet(CustomEncryptKey, "PLACEHOLDER_PACKET_IV")
                             Case Else 'Use Custom Key
                                 If mds(4) <> "" Then
-                                    EncryptType = mds("3")
-                                    CustomEncryptKey = mds("4")
+                                    EncryptType = mds(3)
+                                    CustomEncryptKey = mds(4)
                                     gMyPack = New Packet(CustomEncryptKey, "PLACEHOLDER_PACKET_IV")
                                 End If
                         End Select
@@ -388,7 +386,7 @@ Public Class CSConnection
                 .FilterType = filterType
                 .FilterUsers = LCase(userInfo(15))
                 Select Case filterType
-                    Case "AL", ""
+                    Case RUser.FilterTypes.AL, ""
                         .FilterUsers = ""
                 End Select
             Else
@@ -413,7 +411,7 @@ Public Class CSConnection
         End If
 
         If LoginInfo <> "" Then
-            SendMessgeByBatch("K" & uId, Convert.ToChar(13), LoginInfo, ";")
+            SendMessageByBatch("K" & uId, Convert.ToChar(13), LoginInfo, ";")
         End If
 
         'This thread will be running after user updated
@@ -436,7 +434,7 @@ Public Class CSConnection
 
             End If
             If LoginData <> "" Then
-                SendMessgeByBatch(LS_RemoteUserKey.Split("_")(1), Convert.ToChar(49), LoginData, ";")
+                SendMessageByBatch(LS_RemoteUserKey.Split("_")(1), Convert.ToChar(49), LoginData, ";")
             End If
             Return True
         End If
@@ -519,7 +517,7 @@ Public Class CSConnection
         Return strDetails
     End Function
 
-    Private Sub SendMessgeByBatch(ByVal dest As String, ByVal cmd As String, ByVal msg As String, ByVal sEOM As String)
+    Private Sub SendMessageByBatch(ByVal dest As String, ByVal cmd As String, ByVal msg As String, ByVal sEOM As String)
         Dim s() As String = Split(msg, vbLf)
         Dim nOneTimeSend As Int16 = 20
         Dim nLoop As Int16 = ((UBound(s) + 1) \ nOneTimeSend)
@@ -547,7 +545,7 @@ Public Class CSConnection
         AddRemoteUser(RemoteLinkServerId, Nothing)
         Dim s As String = Collect_Local_Users(0)
         If s <> "" Then
-            SendMessgeByBatch("L" & RemoteLinkServerId, Convert.ToChar(132) & CStr(gLINKSERVERID) & "^", s, "")
+            SendMessageByBatch("L" & RemoteLinkServerId, Convert.ToChar(132) & CStr(gLINKSERVERID) & "^", s, "")
         End If
     End Function
 
@@ -629,7 +627,7 @@ Public Class CSConnection
                             .FilterType = filterType
                             .FilterUsers = LCase(ruDetailLists(15))
                             Select Case filterType
-                                Case "AL", ""
+                                Case RUser.FilterTypes.AL, ""
                                     .FilterUsers = ""
                                     SendGroupMsg(ChrW(61) & .Details & ";")
                                 Case Else
@@ -642,7 +640,7 @@ Public Class CSConnection
                             End If
 
                             If LoginInfo <> "" Then
-                                SendMessgeByBatch("K" & .User_Id, Convert.ToChar(13), LoginInfo, ";")
+                                SendMessageByBatch("K" & .User_Id, Convert.ToChar(13), LoginInfo, ";")
                             End If
                         Else
                             SendGroupMsg(ChrW(61) & .Details & ";")
@@ -666,7 +664,7 @@ Public Class CSConnection
         Dim locUsers() As User = GetUsers()
         Dim u As LSUser
         Dim f_Type As String = objRUser.FilterType
-        Dim excludeF_Type As Boolean = (f_Type = "AU" Or f_Type = "AG")
+        Dim excludeF_Type As Boolean = (f_Type = RUser.FilterTypes.AU Or f_Type = RUser.FilterTypes.AG)
 
         With LoginInfo
             Try
@@ -953,7 +951,7 @@ Public Class CSConnection
         End If
     End Function
 
-    Private Function EncByteToString(ByVal bdata() As Byte) As Byte()
+    Private Function DecToByte(ByVal bdata() As Byte) As Byte()
         Dim b() As Byte
         If NeedEncrypt Then
             b = gMyPack.UnPack(bdata)
@@ -1105,7 +1103,7 @@ Public Class CSConnection
             Dim flen As Long
             Dim indexMax As Integer = 1019
             Dim b() As Byte
-            Dim busketData As Integer
+            Dim bucketData As Integer
             Dim index As Long = 1
 
             Try
@@ -1114,19 +1112,19 @@ Public Class CSConnection
 
                     Using br As New System.IO.BinaryReader(fRead)
                         flen = br.BaseStream.Length
-                        For BusketCount As Long = 1 To flen \ indexMax
+                        For BucketCount As Long = 1 To flen \ indexMax
                             'Send B to C
                             b = br.ReadBytes(indexMax)
-                            'Send busket to C
+                            'Send bucket to C
                             fr.sendtoSingleUser(FPack(b, index))
-                            'Increase busket Count to reading busket data
+                            'Increase bucket Count to reading bucket data
                             index += 1
                         Next
 
                         If (flen Mod indexMax) <> 0 Then
-                            busketData = flen Mod indexMax
-                            ReDim b(busketData - 1)
-                            b = br.ReadBytes(busketData)
+                            bucketData = flen Mod indexMax
+                            ReDim b(bucketData - 1)
+                            b = br.ReadBytes(bucketData)
                             'Send B to C
                             fr.sendtoSingleUser(FPack(b, index))
                         End If
@@ -1354,24 +1352,24 @@ Public Class CSConnection
                             Dim flen As Long
                             Dim indexMax As Integer = 1019
                             Dim b() As Byte
-                            Dim busketData As Integer
+                            Dim bucketData As Integer
                             Using br As New System.IO.BinaryReader(fRead)
                                 flen = br.BaseStream.Length
-                                For BusketCount As Integer = 1 To flen \ indexMax
+                                For BucketCount As Integer = 1 To flen \ indexMax
                                     'Send B to C
                                     b = br.ReadBytes(indexMax)
-                                    'Send busket to C
+                                    'Send bucket to C
                                     fr.sendtoSingleUser(FPack(b, bytePos))
-                                    'Increase busket Count to reading busket data
+                                    'Increase bucket Count to reading bucket data
                                     bytePos += 1
                                 Next
                                 If (flen Mod indexMax) <> 0 Then
-                                    busketData = flen Mod indexMax
-                                    ReDim b(busketData - 1)
-                                    b = br.ReadBytes(busketData)
+                                    bucketData = flen Mod indexMax
+                                    ReDim b(bucketData - 1)
+                                    b = br.ReadBytes(bucketData)
                                     'Send B to C
                                     fr.sendtoSingleUser(FPack(b, bytePos))
-                                    'Increase busket Count to reading busket data
+                                    'Increase bucket Count to reading bucket data
                                     bytePos += 1
                                 End If
                             End Using

@@ -61,7 +61,7 @@ Public Class LSActions
                     OtherProcess(CUser, BytesToString(bdata), dest)
 
                 Case 8, 23
-                    Dim tempData() As String = dest.Split(New Char() {CChar("|")})
+                    Dim tempData() As String = dest.Split(New Char() {"|"c})
                     SendFileRequest(CUser, flag, tempData(0), bdata, tempData(1), tempData(2), AddressOf SendToFileSender, flag = 23)
 
                 Case 12
@@ -71,7 +71,7 @@ Public Class LSActions
                     SendtoMultiUsers(dest, bdata)
 
                 Case 14, 22
-                    Dim tempData() As String = dest.Split(New Char() {CChar("|")})
+                    Dim tempData() As String = dest.Split(New Char() {"|"c})
                     SendLocalFileRequest(CUser, tempData(0), bdata, tempData(1), tempData(2), AddressOf SendToFileSender, flag = 22)
 
                 Case 15
@@ -81,7 +81,7 @@ Public Class LSActions
                     ThreadPool.QueueUserWorkItem(Sub(a) Process_OfflineMessage(CType(a, OfflineMessage)), New OfflineMessage(dest, bdata, CUser.User_Name + "@" + CUser.Host_Name, CUser.Display_Name))
 
                 Case 18
-                    Dim tempData() As String = dest.Split(New Char() {CChar("|")})
+                    Dim tempData() As String = dest.Split(New Char() {"|"c})
                     OfflineFileRequest(CUser, tempData(0), bdata, AddressOf SendToFileSender)
 
             End Select
@@ -152,48 +152,48 @@ Public Class LSActions
 
     Private Shared Function Login_Process(ByVal uConnection As OMConnection, ByVal data As String) As Boolean
         Dim data_split() As String = Split(data, "^")
-        Dim u_name As String
-        Dim hostname As String = String.Empty
+        Dim userList As String
+        Dim reply As String = String.Empty
         Try
 
 
             uConnection.Authenticated = True
-            Dim CUserName As New LSUser
-            CUserName.L_Id = gLINKSERVERID
-            CUserName.Host_Name = LCase(data_split(0))
-            CUserName.User_Name = LCase(data_split(2))
-            CUserName.Display_Name = data_split(3)
-            CUserName.Group_Name = LCase(data_split(4))
+            Dim CUser As New LSUser
+            CUser.L_Id = gLINKSERVERID
+            CUser.Host_Name = LCase(data_split(0))
+            CUser.User_Name = LCase(data_split(2))
+            CUser.Display_Name = data_split(3)
+            CUser.Group_Name = LCase(data_split(4))
 
             If gSTANDALONESERVER Then
-                hostname += "^1"
+                reply += "^1"
             Else
-                hostname += "^0"
+                reply += "^0"
             End If
 
             If gCSLINK Then
-                hostname += "^1"
+                reply += "^1"
             Else
-                hostname += "^0"
+                reply += "^0"
             End If
 
             If gCSCONNECTED Then
-                hostname += "^1"
+                reply += "^1"
             Else
-                hostname += "^0"
+                reply += "^0"
             End If
 
-            hostname += "^" + gCOMPANYNAME
+            reply += "^" + gCOMPANYNAME
 
             If (LSConfigure.NeedEncrypt) Then
-                hostname += "^" + LSConfigure.EncryptType + "^" + LSConfigure.CustomEncryptKey
+                reply += "^" + LSConfigure.EncryptType + "^" + LSConfigure.CustomEncryptKey
             End If
 
             AnonymousConnections.Remove(uConnection.AnonymousConnectionId)
 
-            CUserName.setConnection(uConnection)
+            CUser.setConnection(uConnection)
 
-            Remove_Duplicate_LocalUsers(CUserName.User_Name, CUserName.Host_Name)
+            Remove_Duplicate_LocalUsers(CUser.User_Name, CUser.Host_Name)
 
             SyncLock _lock
                 If LSUserCollection.HasUsers = False Then
@@ -201,41 +201,41 @@ Public Class LSActions
                 Else
                     Interlocked.Increment(gUSERID)
                 End If
-                CUserName.User_Id = gUSERID
-                LSUserCollection.Remove(CUserName.User_Id)
-                LSUserCollection.Add(CUserName.User_Id, CUserName)
+                CUser.User_Id = gUSERID
+                LSUserCollection.Remove(CUser.User_Id)
+                LSUserCollection.Add(CUser.User_Id, CUser)
             End SyncLock
 
-            hostname = Convert.ToChar(15) + CStr(CUserName.L_Id) + "_" + CStr(CUserName.User_Id) + hostname
-            Console.WriteLine(CStr(CUserName.L_Id) + "_" + CStr(CUserName.User_Id) + vbCrLf)
-            CUserName.Send(hostname)
+            reply = Convert.ToChar(15) + CStr(CUser.L_Id) + "_" + CStr(CUser.User_Id) + reply
+            Console.WriteLine(CStr(CUser.L_Id) + "_" + CStr(CUser.User_Id) + vbCrLf)
+            CUser.Send(reply)
 
-            data = data & "^" & CUserName.L_Id & "_" & CUserName.User_Id
-            CUserName.Details = data
+            data = data & "^" & CUser.L_Id & "_" & CUser.User_Id
+            CUser.Details = data
 
-            Remove_Duplicate_RemoteUsers(CUserName.User_Name, CUserName.Host_Name)
+            Remove_Duplicate_RemoteUsers(CUser.User_Name, CUser.Host_Name)
 
             If gCSCONNECTED And LSUserCollection.HasRemoteUsers Then
                 gCSCon.SendToCS(5, "", Convert.ToChar(61) + data)
             End If
 
-            u_name = Collect_Local_Users(CUserName.User_Id)
-            If u_name <> "" Then
-                CUserName.Send(Convert.ToChar(12) + u_name)
+            userList = Collect_Local_Users(CUser.User_Id)
+            If userList <> "" Then
+                CUser.Send(Convert.ToChar(12) + userList)
             End If
 
             If gCSCONNECTED And LSUserCollection.HasRemoteUsers Then
-                u_name = Collect_Remote_Users(CUserName)
-                If u_name <> "" Then CUserName.Send(Convert.ToChar(13) + u_name)
+                userList = Collect_Remote_Users(CUser)
+                If userList <> "" Then CUser.Send(Convert.ToChar(13) + userList)
             End If
 
 
-            SendGroupMsg(CUserName.User_Id, (StringToBytes(Convert.ToChar(2) + data + ";")))
+            SendGroupMsg(CUser.User_Id, (StringToBytes(Convert.ToChar(2) + data + ";")))
 
-            RequestOMRegID(CUserName)
+            RequestOMRegID(CUser)
 
 
-            ThreadPool.QueueUserWorkItem(Sub(a) CheckOfflineMsgForLU(CType(a, LSUser)), CUserName)
+            ThreadPool.QueueUserWorkItem(Sub(a) CheckOfflineMsgForLU(CType(a, LSUser)), CUser)
             Return True
         Catch ex As Exception
             AppendFile("*** Error in Login_Process: " + ex.Message)
@@ -390,7 +390,7 @@ Public Class LSActions
 
     Private Shared Sub SendtoMultiUsers(ByVal strUsers As String, ByVal data() As Byte)
         Dim TempCon As User
-        Dim strArrUsers() As String = strUsers.Split(New Char() {CChar(";")})
+        Dim strArrUsers() As String = strUsers.Split(New Char() {";"c})
 
         Try
             For Each nPoint As String In strArrUsers
@@ -438,13 +438,13 @@ Public Class LSActions
         Dim objUser() As User = LSUserCollection.GetUsers
         Try
             Dim i As Integer
-            Dim [CObj] As LSUser
+            Dim objCUser As LSUser
             For i = 0 To UBound(objUser)
                 Try
-                    [CObj] = CType(objUser(i), LSUser)
-                    If [CObj] Is Nothing Then Continue For
-                    If [CObj].User_Id = uid Then Continue For
-                    [CObj].Send(bData)
+                    objCUser = CType(objUser(i), LSUser)
+                    If objCUser Is Nothing Then Continue For
+                    If objCUser.User_Id = uid Then Continue For
+                    objCUser.Send(bData)
                 Catch ex As Exception
                 End Try
             Next
@@ -617,13 +617,13 @@ Public Class LSActions
     End Sub
 
     Public Shared Function File_AcceptResponse(ByVal uConnection As OMConnection, ByVal strData As String) As Boolean
-        Dim get_data() As String = strData.Split(New Char() {CChar("|")})
+        Dim get_data() As String = strData.Split(New Char() {"|"c})
         Dim objfile_router As FileRouterLS = Nothing
         Try
 
-            Dim Fileeshareid As String = get_data(1)
-            Dim Temp_Touserkeys As String = get_data(2)
-            objfile_router = gCSCon.GetFileRouter(Temp_Touserkeys)
+            Dim recipientKey As String = get_data(1)
+            Dim fileKey As String = get_data(2)
+            objfile_router = gCSCon.GetFileRouter(fileKey)
             If objfile_router Is Nothing Then
                 uConnection.Send("File Transfer Timeout!")
                 CloseAnonymousConnection(uConnection)
@@ -633,12 +633,12 @@ Public Class LSActions
             If objfile_router.TransferStarted = False Then
 
                 Dim cFileUser As New LSFileUser
-                cFileUser.Key = Fileeshareid
+                cFileUser.Key = recipientKey
 
                 uConnection.Authenticated = True
                 cFileUser.setConnection(uConnection)
 
-                If Microsoft.VisualBasic.Right(Temp_Touserkeys, 1) = "0" Then
+                If Microsoft.VisualBasic.Right(fileKey, 1) = "0" Then
                     objfile_router.AddToConnection_AfterFromConnection(cFileUser)
                 Else
                     If objfile_router.ConnectionInProgress Then
@@ -661,18 +661,17 @@ Public Class LSActions
     End Function
 
     Public Shared Function File_SendStart(ByVal uConnection As OMConnection, ByVal strData As String) As Boolean
-        Dim get_data() As String = strData.Split(New Char() {CChar("|")})
+        Dim get_data() As String = strData.Split(New Char() {"|"c})
         Dim objfile_router As FileRouterLS = Nothing
 
         Try
 
-            Dim Lsuser_id As String = get_data(0)
-            Dim fileeshareid As String = get_data(1)
-            strData = Convert.ToChar(36) & gCOMPANYID & "|" & "L" & gLINKSERVERID & "|" & fileeshareid
+            Dim fileKey As String = get_data(1)
+            strData = Convert.ToChar(36) & gCOMPANYID & "|" & "L" & gLINKSERVERID & "|" & fileKey
 
             Dim objuser As LSUser = LSUserCollection.GetUser(CInt(get_data(0)))
             If Not (objuser Is Nothing) Then
-                objfile_router = objuser.GetFileRouter(fileeshareid)
+                objfile_router = objuser.GetFileRouter(fileKey)
             End If
             If Not (objfile_router Is Nothing) Then
                 uConnection.Authenticated = True
@@ -697,9 +696,9 @@ Public Class LSActions
     End Function
 
     Private Shared Function SendToFileSender(ByVal s As User, ByVal from As User, ByVal dest As String, ByVal fileKey As String, ByVal trans_event As FileRouter.Transfer_Event) As Boolean
-        If trans_event = 0 Then
+        If trans_event = Transfer_Event.Start Then
             s.Send(StringToBytes(Convert.ToChar(38) + fileKey + ";"))
-        ElseIf trans_event = 1 Then
+        ElseIf trans_event = Transfer_Event.Cancel Then
             s.Send(StringToBytes(Convert.ToChar(95) + fileKey + ";"))
         End If
     End Function
@@ -723,7 +722,7 @@ Public Class LSActions
     Public Shared Function ViewLogRequest(ByVal user As LSUser, ByVal data As String) As Boolean
         data = Split(data, ";")(0)
         Dim objUser As LSUser
-        Dim dw() As String = Split(data, ";")(0).Split(New Char() {CChar("^")})
+        Dim dw() As String = Split(data, ";")(0).Split(New Char() {"^"c})
         Dim filename As String = String.Empty
 
         Dim msg As String
@@ -830,12 +829,12 @@ Public Class LSActions
 
     Public Shared Function ClearViewLog(ByVal user As LSUser, ByVal data As String) As Boolean
         Dim objUser As LSUser
-        Dim dw() As String = Split(data, ";")(0).Split(New Char() {CChar("|")})
+        Dim dw() As String = Split(data, ";")(0).Split(New Char() {"|"c})
         Try
             Dim useridhostname As String = dw(0)
             Dim option_type As String = dw(1)
 
-            Dim graddress As String
+            Dim filePath As String
             Dim filename As String
             If CInt(useridhostname) <> user.User_Id Then Return False
             objUser = CType(LSUserCollection.GetUser(CInt(useridhostname)), LSUser)
@@ -847,9 +846,9 @@ Public Class LSActions
                 Dim dra As IO.DirectoryInfo
                 If option_type = "A" Then
                     For Each dra In diar1
-                        graddress = gCHATLOGPATH + "\" + dra.Name + "\" + filename
-                        If IO.File.Exists(graddress) Then
-                            IO.File.Delete(graddress)
+                        filePath = gCHATLOGPATH + "\" + dra.Name + "\" + filename
+                        If IO.File.Exists(filePath) Then
+                            IO.File.Delete(filePath)
                         End If
                     Next
                 Else
@@ -861,9 +860,9 @@ Public Class LSActions
                         current_dirName = dra.Name
                         current_DirName_Date = CDate(Left(current_dirName, 4) & "/" & Mid(current_dirName, 5, 2) & "/" & Right(current_dirName, 2))
                         If DateDiff("d", myDateFrom, current_DirName_Date) <= 0 Then
-                            graddress = gCHATLOGPATH + "\" + current_dirName + "\" + filename
-                            If IO.File.Exists(graddress) Then
-                                IO.File.Delete(graddress)
+                            filePath = gCHATLOGPATH + "\" + current_dirName + "\" + filename
+                            If IO.File.Exists(filePath) Then
+                                IO.File.Delete(filePath)
                             End If
                         End If
                     Next
@@ -878,7 +877,7 @@ Public Class LSActions
 
     Public Shared Function ViewCentralLog(ByVal uConnection As OMConnection, ByVal data As String) As Boolean
         Dim objUser As LSUser
-        Dim dw() As String = Split(data, ";")(0).Split(New Char() {CChar("|")})
+        Dim dw() As String = Split(data, ";")(0).Split(New Char() {"|"c})
         Dim bMsg() As Byte
 
         Try
@@ -1016,7 +1015,7 @@ Public Class LSActions
             Dim temp_tokey As Integer
             Dim temp_toUserKeys() As String
             If toUserKeys <> "0" Then
-                temp_toUserKeys = toUserKeys.Split(New Char() {CChar(",")})
+                temp_toUserKeys = toUserKeys.Split(New Char() {","c})
                 objfile_router.RecipientCount = temp_toUserKeys.Length
                 For temp_tokey = LBound(temp_toUserKeys) To UBound(temp_toUserKeys)
                     SendtoUser(CInt(temp_toUserKeys(temp_tokey)), data)
@@ -1035,20 +1034,20 @@ Public Class LSActions
     End Sub
 
     Public Shared Function LocalFile_AcceptResponse(ByVal uConnection As OMConnection, ByVal strData As String) As Boolean
-        'connid|fileeshareid|fromto
-        Dim get_data() As String = strData.Split(New Char() {CChar("|")})
+        'connid|recipientKey|fileKey
+        Dim get_data() As String = strData.Split(New Char() {"|"c})
         Dim objuser As LSUser
         Dim objfile_router As FileRouter = Nothing
         Try
 
-            Dim Fileeshareid As String
-            Dim Temp_Touserkeys As String
+            Dim recipientKey As String
+            Dim fileKey As String
             Dim filemsg As String
 
-            Fileeshareid = get_data(1)
-            Temp_Touserkeys = get_data(2)
+            recipientKey = get_data(1)
+            fileKey = get_data(2)
             objuser = CType(LSUserCollection.GetUser(CInt(get_data(0))), LSUser)
-            If Not (objuser Is Nothing) Then objfile_router = objuser.GetFileRouter(Temp_Touserkeys)
+            If Not (objuser Is Nothing) Then objfile_router = objuser.GetFileRouter(fileKey)
 
             If objfile_router Is Nothing Then
                 uConnection.Authenticated = False
@@ -1060,7 +1059,7 @@ Public Class LSActions
             uConnection.Authenticated = True
             If objfile_router.TransferStarted = False Then
                 Dim cFileUser As New LSFileUser
-                cFileUser.Key = Fileeshareid
+                cFileUser.Key = recipientKey
                 cFileUser.setConnection(uConnection)
 
                 objfile_router.AddToUser(cFileUser)
@@ -1068,7 +1067,7 @@ Public Class LSActions
                 AnonymousConnections.Remove(uConnection.AnonymousConnectionId)
                 ' Write Log for File Transfer
                 If String.IsNullOrEmpty(objfile_router.FileName) Then
-                    Dim tempUser As LSUser = CType(LSUserCollection.GetUser(CInt(Split(Fileeshareid, "_")(1))), LSUser)
+                    Dim tempUser As LSUser = CType(LSUserCollection.GetUser(CInt(Split(recipientKey, "_")(1))), LSUser)
                     If Not (tempUser Is Nothing) Then
                         filemsg = String.Format("[File: {0} - {1}KB]", objfile_router.TempFileName, objfile_router.FileLength)
                         ThreadPool.QueueUserWorkItem(Sub(a) ChatLog(CType(a, LogMessage)), New LogMessage() With {.UserName = String.Format("{0}@{1}", objuser.User_Name, objuser.Host_Name), .FromName = objuser.Display_Name, .ToName = tempUser.Display_Name, .Message = filemsg})
@@ -1087,18 +1086,16 @@ Public Class LSActions
     End Function
 
     Public Shared Function LocalFile_SendStart(ByVal uConnection As OMConnection, ByVal strData As String) As Boolean
-        'connid|fileeshareid
-        Dim get_data() As String = Split(strData, ";")(0).Split(New Char() {CChar("|")})
-        Dim Lsuser_id As String
-        Dim fileeshareid As String
+        'connid|fileKey
+        Dim get_data() As String = Split(strData, ";")(0).Split(New Char() {"|"c})
+        Dim fileKey As String
         Dim objuser As LSUser
         Dim objfile_router As FileRouter = Nothing
 
         Try
-            Lsuser_id = get_data(0)
-            fileeshareid = get_data(1)
+            fileKey = get_data(1)
             objuser = CType(LSUserCollection.GetUser(CInt(get_data(0))), LSUser)
-            If Not (objuser Is Nothing) Then objfile_router = objuser.GetFileRouter(fileeshareid)
+            If Not (objuser Is Nothing) Then objfile_router = objuser.GetFileRouter(fileKey)
 
             If Not (objfile_router Is Nothing) Then
                 uConnection.Authenticated = True
@@ -1127,14 +1124,14 @@ Public Class LSActions
             Dim objRUser() As User = LSUserCollection.GetRemoteUsers
             Dim reloadLocalUsers As Boolean = False
             Dim sdtls() As String = Split(offMsg.dest, "@")
-            Dim uhname As String = sdtls(0) + "@" + sdtls(1), menu() As Byte = offMsg.msg
+            Dim uhname As String = sdtls(0) + "@" + sdtls(1), bMsg() As Byte = offMsg.msg
             Dim sdisName As String = ""
             If sdtls.Length > 2 Then sdisName = LCase(sdtls(2))
             Dim objCUser As LSUser
             Dim objRmUser As RUser
 
 
-            ChatLog(offMsg.suhname, offMsg.sdname, uhname, Split(BytesToString(menu, 1, menu.Length - 1), "^")(0))
+            ChatLog(offMsg.suhname, offMsg.sdname, uhname, Split(BytesToString(bMsg, 1, bMsg.Length - 1), "^")(0))
 
             For I = LBound(objUser) To UBound(objUser)
                 objCUser = CType(objUser(I), LSUser)
@@ -1142,7 +1139,7 @@ Public Class LSActions
                     Continue For
                 End If
                 If (objCUser.User_Name + "@" + objCUser.Host_Name) = uhname Then
-                    SendtoUser(objCUser.User_Id, menu)
+                    SendtoUser(objCUser.User_Id, bMsg)
                     Exit Sub
                 End If
             Next
@@ -1151,15 +1148,15 @@ Public Class LSActions
                 If (objRmUser Is Nothing = False) Then
                     If (objRmUser.User_Name + "@" + objRmUser.Host_Name) = uhname Or (objRmUser.L_Id = 0 And LCase(objRmUser.Display_Name) = sdisName) Then
                         If objRmUser.L_Id = 0 Then
-                            gCSCon.SendToCS(2, "K" & objRmUser.User_Id, EncToByte(menu))
+                            gCSCon.SendToCS(2, "K" & objRmUser.User_Id, EncToByte(bMsg))
                         Else
-                            gCSCon.SendToCS(2, "L" & objRmUser.L_Id, EncToByte(LSPack(objRmUser.User_Id, menu)))
+                            gCSCon.SendToCS(2, "L" & objRmUser.L_Id, EncToByte(LSPack(objRmUser.User_Id, bMsg)))
                         End If
                         Exit Sub
                     End If
                 End If
             Next
-            If Not reloadLocalUsers Then SaveOfflineMsg(offMsg.dest, menu)
+            If Not reloadLocalUsers Then SaveOfflineMsg(offMsg.dest, bMsg)
         Catch ex As Exception
             AppendFile("*** Error in Process_OfflineMessage: " + ex.Message)
         End Try
@@ -1173,9 +1170,9 @@ Public Class LSActions
         Dim pos As UInt16 = 0
 
         bData(pos) = Convert.ToByte((lenDest And &HFF00) >> 8)
-        pos += CUShort(1)
+        pos += 1
         bData(pos) = Convert.ToByte(lenDest And &HFF)
-        pos += CUShort(1)
+        pos += 1
 
         Buffer.BlockCopy(bDest, 0, bData, pos, bDest.Length)
         pos += CUShort(bDest.Length)
@@ -1213,15 +1210,15 @@ Public Class LSActions
             uhname = LCase(uhname)
             dname = LCase(dname)
             Dim diar1() As IO.DirectoryInfo = (New IO.DirectoryInfo(gOFFLINEPATH)).GetDirectories()
-            Dim dsplay As String
+            Dim displayName As String
             For Each myPath In diar1
                 If InStr(myPath.Name, splitBy) > 0 Then
                     pathDetails = Split(myPath.Name, splitBy)
-                    dsplay = ""
+                    displayName = ""
                     If pathDetails.Length > 2 Then
-                        dsplay = LCase(pathDetails(2))
+                        displayName = LCase(pathDetails(2))
                     End If
-                    If LCase(pathDetails(0) + splitBy + pathDetails(1)) = uhname Or (dsplay <> "" And dname <> "" And dsplay = dname And (LCase(pathDetails(1)) = "chatserver" Or InStr(uhname, "@chatserver") > 0)) Then
+                    If LCase(pathDetails(0) + splitBy + pathDetails(1)) = uhname Or (displayName <> "" And dname <> "" And displayName = dname And (LCase(pathDetails(1)) = "chatserver" Or InStr(uhname, "@chatserver") > 0)) Then
                         path = path + gOFFLINEPATH + "\" + myPath.Name + vbLf
                     End If
                 End If
@@ -1255,16 +1252,16 @@ Public Class LSActions
                             If dtlsp.Length > 1 Then
                                 sndend = True
                                 count += 1
-                                Dim datasplit As String = "O" & diar1.Length & "~" & u.L_Id & "~" & u.User_Id & "0"
-                                Dim fRouter As New FileRouter(u, datasplit, AddressOf SendOfflineFileToLU)
+                                Dim fileKey As String = "O" & diar1.Length & "~" & u.L_Id & "~" & u.User_Id & "0"
+                                Dim fRouter As New FileRouter(u, fileKey, AddressOf SendOfflineFileToLU)
                                 fRouter.FileName = path & "\File\" & file.Name
                                 fRouter.LSUserFrom = u.User_Id
                                 fRouter.RecipientCount = 1
                                 u.AddFileSendQueue(fRouter)
                                 If dtlsp(1) = "F" Then
-                                    msg = Convert.ToChar(36).ToString() & gLINKSERVERID & "_" & dtlsp(0) + "^" + dtlsp(3) + "^" + fstream.Length.ToString + "^" + datasplit + "^" & dtlsp(2)
+                                    msg = Convert.ToChar(36).ToString() & gLINKSERVERID & "_" & dtlsp(0) + "^" + dtlsp(3) + "^" + fstream.Length.ToString + "^" + fileKey + "^" & dtlsp(2)
                                 Else
-                                    msg = Convert.ToChar(39).ToString() & gLINKSERVERID & "_" & dtlsp(0) + "^" + dtlsp(3) + "^" + fstream.Length.ToString + "^" + datasplit + "^^" + dtlsp(1) + "^" + dtlsp(2)
+                                    msg = Convert.ToChar(39).ToString() & gLINKSERVERID & "_" & dtlsp(0) + "^" + dtlsp(3) + "^" + fstream.Length.ToString + "^" + fileKey + "^^" + dtlsp(1) + "^" + dtlsp(2)
                                 End If
                                 SendtoUser(u.User_Id, StringToBytes(msg + ";"))
                             End If
@@ -1319,7 +1316,7 @@ Public Class LSActions
 
     Private Shared Sub OfflineFileRequest(ByVal user As LSUser, ByVal toUserKey As String, ByVal data As Byte(), ByVal RequestSenderDelegate As FileRouter.MessageToSender)
         Try
-            Dim dataString() As String = BytesToString(data).Split(New Char() {CChar("^")})
+            Dim dataString() As String = BytesToString(data).Split(New Char() {"^"c})
             Dim fileKey As String = dataString(3)
             If Not IsPlainFileName(toUserKey) Or Not IsPlainFileName(user.Display_Name + "@D@" + dataString(1)) Then Exit Sub
             Dim objfile_router As New FileRouter(user, fileKey, RequestSenderDelegate)
@@ -1341,7 +1338,7 @@ Public Class LSActions
     Private Shared Function SendOfflineFileToLU(ByVal s As User, ByVal from As User, ByVal dest As String, ByVal fileKey As String, ByVal trans_event As FileRouter.Transfer_Event) As Boolean
 
         Try
-            If trans_event = 0 Then
+            If trans_event = Transfer_Event.Start Then
                 Dim u As LSUser
                 Dim objfile_router As FileRouter = Nothing
                 Dim tFileName, dw() As String, clen As Long
@@ -1391,7 +1388,7 @@ Public Class LSActions
                 dw = Split(IO.Path.GetFileName(tFileName), "@")
                 Dim filemsg As String = String.Format("[File: {0} - {1}KB]", dw(6), clen)
                 ThreadPool.QueueUserWorkItem(Sub(a) ChatLog(CType(a, LogMessage)), New LogMessage() With {.UserName = String.Format("{0}@{1}", u.User_Name, u.Host_Name), .FromName = dw(0), .ToName = u.Display_Name, .Message = filemsg})
-            ElseIf trans_event = 1 Then
+            ElseIf trans_event = Transfer_Event.Cancel Then
                 CheckOfflineMsgForLU(CType(s, LSUser))
             End If
         Catch ex As Exception
@@ -1429,7 +1426,7 @@ Public Class LSActions
         Dim objUser() As User = LSUserCollection.GetUsers
         Try
             Dim CUser As LSUser
-            Dim [cstr] As String
+            Dim userList As String
             Dim I As Integer
             Dim dW() As String
             For I = 0 To UBound(objUser)
@@ -1444,8 +1441,8 @@ Public Class LSActions
             For I = 0 To UBound(objUser)
                 CUser = CType(objUser(I), LSUser)
                 If CUser Is Nothing = False Then
-                    [cstr] = Collect_Local_Users(CUser.User_Id)
-                    If [cstr] <> "" Then CUser.Send(Convert.ToChar(12) + [cstr])
+                    userList = Collect_Local_Users(CUser.User_Id)
+                    If userList <> "" Then CUser.Send(Convert.ToChar(12) + userList)
                 End If
             Next
         Catch ex As Exception

@@ -147,8 +147,8 @@ Public Class LSUser
     ''' </summary>
     Private Sub SplitData(ByVal bData() As Byte)
         Dim nIndex As Integer = 0
+        Dim nDestLen As UInt16 = 0
         Dim nDataLen As UInt16 = 0
-        Dim nLenOfLen As UInt16 = 0
         Dim nFrameLen As Integer = 0
         Dim lsMsg As LSMessage = Nothing
 
@@ -172,18 +172,18 @@ Public Class LSUser
                 End If
 
                 ' Big-endian: bytes 0x01 0x02 give 258.
-                nDataLen = _received(nIndex) * 256 Or _received(nIndex + 1)
+                nDestLen = _received(nIndex) * 256 Or _received(nIndex + 1)
                 nIndex += 2
 
                 ' The whole dest and the 2-byte frame length must be present before either is
                 ' read.
-                If _received.Length < nIndex + CInt(nDataLen) + 2 Then
+                If _received.Length < nIndex + CInt(nDestLen) + 2 Then
                     ValidData()
                     Exit Do
                 End If
 
-                lsMsg.dest = System.Text.Encoding.GetEncoding("ISO-8859-1").GetString(_received, nIndex, nDataLen)
-                nIndex += nDataLen
+                lsMsg.dest = System.Text.Encoding.GetEncoding("ISO-8859-1").GetString(_received, nIndex, nDestLen)
+                nIndex += nDestLen
 
                 nFrameLen = _received(nIndex) * 256 Or _received(nIndex + 1)
                 ' A frame length of 0 discards the whole buffer, including any bytes after it.
@@ -201,7 +201,7 @@ Public Class LSUser
 
                 ' Data length excludes the flag byte. A frame length of 1 gives an empty data
                 ' array.
-                nLenOfLen = nFrameLen - 1
+                nDataLen = nFrameLen - 1
                 nIndex += 2
 
                 lsMsg.flag = _received(nIndex)
@@ -209,9 +209,9 @@ Public Class LSUser
 
                 Dim data() As Byte
 
-                ReDim data(nLenOfLen - 1)
-                Buffer.BlockCopy(_received, nIndex, data, 0, nLenOfLen)
-                nIndex += nLenOfLen
+                ReDim data(nDataLen - 1)
+                Buffer.BlockCopy(_received, nIndex, data, 0, nDataLen)
+                nIndex += nDataLen
 
                 lsMsg.data = data
                 lsMsg.lUser = Me
@@ -342,7 +342,7 @@ Public Class LSUser
                     ' For flags 2 and 3 the recipients are remote users. Otherwise each local
                     ' recipient also gets its own log entry.
                     If (m.flag = 2) Or (m.flag = 3) Then
-                        If Left(m.dest, "1") = "L" Then
+                        If Left(m.dest, 1) = "L" Then
                             IDS = Split(fromMessageRelayId, ";")
                             For Each u As String In IDS
                                 rUser = LSUserCollection.GetRemoteUser(relayNo & "_" & u)
