@@ -635,7 +635,7 @@ namespace TorsaVo {
             // 
             // optListenByIP
             // 
-            this.optListenByIP.CheckedChanged += new System.EventHandler(this.optListenByIP_CheckedChanged_1);
+            this.optListenByIP.CheckedChanged += new System.EventHandler(this.optListenByIP_CheckedChanged);
             this.optListenByIP.AutoSize = true;
             this.optListenByIP.Checked = true;
             this.optListenByIP.Location = new System.Drawing.Point(5, 10);

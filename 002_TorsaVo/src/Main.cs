@@ -83,8 +83,7 @@ namespace TorsaVo {
                 ServiceController sc = null;
                 // UBound gives the last index, not the count, so the loop runs 0..0 for the single
                 // configured service.
-                var loopTo = (short)Information.UBound(this.m_services, 1);
-                for (int ctr = 0, loopTo1 = loopTo; ctr <= loopTo1; ctr++) {
+                for (int ctr = 0; ctr <= Information.UBound(this.m_services, 1); ctr++) {
                     li = this.lstView.Items.Add(this.m_services[ctr, 1], "SERVICE");
                     // The row index is kept in Tag so that start and stop can find the m_services
                     // row even after the list has been re-sorted.
@@ -211,16 +210,16 @@ namespace TorsaVo {
                 this.gbProxy.Enabled = false;
                 // With the proxy off, only the port is reset to 1180 and the other proxy fields
                 // keep whatever text they had.
-                this.txtProxyPort.Text = Conversions.ToString(1180);
+                this.txtProxyPort.Text = "1180";
             }else {
                 this.chkProxy.Checked = true;
                 this.gbProxy.Enabled = true;
                 this.txtProxyServer.Text = ConfigOpt.GetOption("ProxyServer", string.Empty);
                 // Val keeps only a leading number, so "8080x" gives 8080 and text gives 0; 0 falls
                 // back to the default port 1180.
-                this.txtProxyPort.Text = Conversions.ToString(Conversion.Val(ConfigOpt.GetOption("ProxyPort", Conversions.ToString(1180))));
+                this.txtProxyPort.Text = Conversions.ToString(Conversion.Val(ConfigOpt.GetOption("ProxyPort", "1180")));
                 if (Conversion.Val(this.txtProxyPort.Text) == 0d) {
-                    this.txtProxyPort.Text = Conversions.ToString(1180);
+                    this.txtProxyPort.Text = "1180";
                 }
                 this.txtProxyUser.Text = ConfigOpt.GetOption("ProxyUser", string.Empty);
                 this.txtProxyPassword.Text = modSettingEnc.DecryptStr(ConfigOpt.GetOption("ProxyPw", string.Empty), "OM");
@@ -232,13 +231,13 @@ namespace TorsaVo {
             
             // The view is saved as the integer value of the View enum: 0 LargeIcon, 1 Details, 2
             // SmallIcon, 3 List, 4 Tile; unknown values fall back to Details.
-            string zStr = Interaction.GetSetting(Application.ProductName, "Screen", "View", Conversions.ToString(1));
-            if (zStr != Conversions.ToString(0)) {
-                if (zStr == Conversions.ToString(2)) {
+            string savedView = Interaction.GetSetting(Application.ProductName, "Screen", "View", Conversions.ToString((int)View.Details));
+            if (savedView != Conversions.ToString((int)View.LargeIcon)) {
+                if (savedView == Conversions.ToString((int)View.SmallIcon)) {
                     this.SetView(View.SmallIcon);
-                }else if (zStr == Conversions.ToString(3)) {
+                }else if (savedView == Conversions.ToString((int)View.List)) {
                     this.SetView(View.List);
-                }else if (zStr == Conversions.ToString(4)) {
+                }else if (savedView == Conversions.ToString((int)View.Tile)) {
                     this.SetView(View.Tile);
                 }else {
                     this.SetView(View.Details);
@@ -273,7 +272,7 @@ namespace TorsaVo {
             // An argument starting with "uninstall" stops and removes every listed service, then
             // closes the form without user interaction.
             var s = Environment.GetCommandLineArgs();
-            for (int i = 0, loopTo = s.Length - 1; i <= loopTo; i++) {
+            for (int i = 0; i < s.Length; i++) {
                 if (s[i].StartsWith("uninstall")) {
                     foreach (ListViewItem li in this.lstView.Items) {
                         li.Selected = true;
@@ -1068,7 +1067,7 @@ namespace TorsaVo {
         /// </summary>
         /// <param name="sender">The source of the event.</param>
         /// <param name="e">The <see cref="System.EventArgs"/> instance containing the event data.</param>
-        private void optListenByIP_CheckedChanged_1(object sender, EventArgs e) {
+        private void optListenByIP_CheckedChanged(object sender, EventArgs e) {
             this.cboListenIP.Enabled = this.optListenByIP.Checked;
         }
 
