@@ -1190,7 +1190,7 @@ Public Class CSConnection
 
         Try
             Dim uKey As String = Split(msgInf(0), "_")(1)
-            Dim de As String = msgInf(3)
+            Dim requesterKey As String = msgInf(3)
             Dim timefilter As String = msgInf(1)
             Dim logName As String = String.Empty
 
@@ -1263,20 +1263,20 @@ Public Class CSConnection
                 End If
             End If
 
-            Dim uInf() As String = Split(de, "_")
+            Dim uInf() As String = Split(requesterKey, "_")
             If filesize > 0 Then
-                Dim ru As RUser = GetRemoteUser(de)
+                Dim ru As RUser = GetRemoteUser(requesterKey)
                 Dim fr As FileRouterLS = New FileRouterLS(ru, msgInf(2), AddressOf OfflineFile_SendStart)
                 ru.AddFileSendQueue(fr)
 
                 fr.FileName = logName & "<D<" & timefilter
-                fr.LSUserFrom = de
+                fr.LSUserFrom = requesterKey
                 fr.RecipientCount = 1
                 data = ChrW(39) & msgInf(0) & "^admin.csv^" & filesize & "^" & msgInf(2) & "^File^C^^" & timefilter
                 If uInf(0) = 0 Then
-                    gCSCon.SendToCS(8, uInf(1) & "|" & de & "|" & msgInf(2), EncToByte(StringToBytes(data & ";")))
+                    gCSCon.SendToCS(8, uInf(1) & "|" & requesterKey & "|" & msgInf(2), EncToByte(StringToBytes(data & ";")))
                 Else
-                    gCSCon.SendToCS(8, "_" & de & "|" & de & "|" & msgInf(2), EncToByte(StringToBytes(data & ";")))
+                    gCSCon.SendToCS(8, "_" & requesterKey & "|" & requesterKey & "|" & msgInf(2), EncToByte(StringToBytes(data & ";")))
                 End If
             Else
                 If uInf(0) = 0 Then
@@ -1296,7 +1296,7 @@ Public Class CSConnection
         Dim timefilter As String
         Dim minDate As Date
         Dim maxDate As Date
-        Dim co As Char = Convert.ToChar(34)
+        Dim quote As Char = Convert.ToChar(34)
         Dim ru As RUser
         Dim fr As FileRouterLS = Nothing
 
@@ -1347,7 +1347,7 @@ Public Class CSConnection
                         Using fRead As New System.IO.FileStream(gCHATLOGPATH & "\" & fName & "\" & destFile, IO.FileMode.Open)
                             fRead.Position = 0
 
-                            fr.sendtoSingleUser(FPack(StringToBytes(co & dtCompare.ToString("MMM dd,yy") & co & "," & co & " " & co & "," & co & " " & co & "," & co & " " & co & ControlChars.NewLine), bytePos))
+                            fr.sendtoSingleUser(FPack(StringToBytes(quote & dtCompare.ToString("MMM dd,yy") & quote & "," & quote & " " & quote & "," & quote & " " & quote & "," & quote & " " & quote & ControlChars.NewLine), bytePos))
                             bytePos += 1
                             Dim flen As Long
                             Dim indexMax As Integer = 1019
