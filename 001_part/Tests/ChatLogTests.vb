@@ -2,7 +2,7 @@ Imports System.IO
 Imports Xunit
 
 ''' <summary>
-''' Job S8: chat logs written as CSV under ChatLogPath\yyyyMMdd, viewed, downloaded and cleared.
+''' Chat logs written as CSV under ChatLogPath\yyyyMMdd, viewed, downloaded and cleared.
 ''' </summary>
 Public Class ChatLogTests
     Private Shared Function NewLogFolder() As String
@@ -17,7 +17,7 @@ Public Class ChatLogTests
     End Function
 
     <Fact>
-    Public Sub S8_MessagesAndFilesAreLoggedViewedDownloadedAndCleared()
+    Public Sub MessagesAndFilesAreLoggedViewedDownloadedAndCleared()
         Dim logs As String = NewLogFolder()
         Using host As New ServerHost("Mode=C", "ChatLog=True", "ChatLogPath=" & logs), a As Client = Client.Login("a"), b As Client = Client.Login("b"), c As Client = Client.Login("c")
             a.SendFrame("2", 12, ChrW(1) & "private^x")
@@ -58,7 +58,7 @@ Public Class ChatLogTests
     End Sub
 
     <Fact>
-    Public Sub S8_NothingIsLoggedInLiteModeOrWithoutAPath()
+    Public Sub NothingIsLoggedInLiteModeOrWithoutAPath()
         Dim logs As String = NewLogFolder()
         For Each cfg As String() In {New String() {"Mode=L", "ChatLog=False", "ChatLogPath=" & logs}, New String() {"Mode=C", "ChatLog=True", "ChatLogPath=" & logs & "-missing"}}
             Using host As New ServerHost(cfg), a As Client = Client.Login("a"), b As Client = Client.Login("b")

@@ -3,7 +3,7 @@ Imports BELREDOR.OMCommon
 Imports Xunit
 
 ''' <summary>
-''' Job S12: files between users of two link servers, through the chat server's stand-in.
+''' Files between users of two link servers, through the chat server's stand-in.
 ''' </summary>
 Public Class ChatServerFileTests
     Private Shared ReadOnly Payload As String = FileTransferTests.Payload
@@ -51,12 +51,12 @@ Public Class ChatServerFileTests
     End Sub
 
     <Fact>
-    Public Sub S12_FileToAUserOfAnotherServerArrives()
+    Public Sub FileToAUserOfAnotherServerArrives()
         WithTwoServers(AddressOf FileArrives)
     End Sub
 
     <Fact>
-    Public Sub S12_SendersCancelCleansUpBothServers()
+    Public Sub SendersCancelCleansUpBothServers()
         WithTwoServers(Sub(ls1, ls2, a, b)
                            ' The first id listed (9) is no user of ls2: b still gets the request.
                            a.SendFrame("_2_9,1|1|fk1", 8, ChrW(14) & "1_1^file.bin^" & Payload.Length & "^fk1;")
@@ -85,7 +85,7 @@ Public Class ChatServerFileTests
     End Function
 
     <Fact>
-    Public Sub S12_OfflineFileForARemoteUserIsSentWhenTheUserComes()
+    Public Sub OfflineFileForARemoteUserIsSentWhenTheUserComes()
         WithTwoServers(Sub(ls1, ls2, a, b)
                            Dim kept As String = Nothing
                            Using b2 As Client = OfflineFileOffered(ls1, ls2, a, b, kept)
@@ -98,7 +98,7 @@ Public Class ChatServerFileTests
     End Sub
 
     <Fact>
-    Public Sub S12_CancelledOfflineFileForARemoteUserIsDropped()
+    Public Sub CancelledOfflineFileForARemoteUserIsDropped()
         WithTwoServers(Sub(ls1, ls2, a, b)
                            Dim kept As String = Nothing
                            Using b2 As Client = OfflineFileOffered(ls1, ls2, a, b, kept)
@@ -123,16 +123,16 @@ Public Class ChatServerFileTests
     End Sub
 
     <Fact>
-    Public Sub S12_RemoteLogIsDownloaded()
+    Public Sub RemoteLogIsViewedAndDownloaded()
         WithTwoServers(AddressOf RemoteLogIsDownloaded)
     End Sub
 
     ''' <summary>
-    ''' With the chat server's custom key (issue 11): a file and a log cross, and a later event (82) still
+    ''' With the chat server's custom key: a file and a log cross, and a later event (82) still
     ''' comes through.
     ''' </summary>
     <Fact>
-    Public Sub S12_WithACustomKeyFilesAndLogsCrossAndLaterEventsArrive()
+    Public Sub WithACustomKeyFilesAndLogsCrossAndLaterEventsArrive()
         WithTwoServers(Sub(ls1, ls2, a, b)
                            FileArrives(ls1, ls2, a, b)
                            RemoteLogIsDownloaded(ls1, ls2, a, b)

@@ -3,7 +3,7 @@ Imports BELREDOR.OMCommon
 Imports Xunit
 
 ''' <summary>
-''' Jobs S10 and S11: the link to the chat server (its stand-in), and users of other link servers.
+''' The link to the chat server (its stand-in), and users of other link servers.
 ''' </summary>
 Public Class ChatServerLinkTests
     Private Shared Function LinkTo(ByVal server As String, ByVal key As String) As String()
@@ -21,7 +21,7 @@ Public Class ChatServerLinkTests
     End Function
 
     <Fact>
-    Public Sub S10_ConnectsToTheChatServerAndReportsEachStep()
+    Public Sub ConnectsToTheChatServerAndReportsEachStep()
         Using cs As New ChatServerHost("key1"), host As New ServerHost(LinkTo("127.0.0.1", "key1"))
             Assert.Equal("Running<D>Connected", WaitForStatus("Running<D>Connected"))
             Dim out As String = host.Output
@@ -30,7 +30,7 @@ Public Class ChatServerLinkTests
     End Sub
 
     <Fact>
-    Public Sub S10_WrongKeyIsRefusedAndLocalUsersAreServed()
+    Public Sub WrongKeyIsRefusedAndLocalUsersAreServed()
         Using cs As New ChatServerHost("key1"), host As New ServerHost(LinkTo("127.0.0.1", "other"))
             Assert.Equal("Running<D>Err: Authentication Failed", WaitForStatus("Running<D>Err: Authentication Failed"))
             Using a As Client = Client.Login("a")
@@ -40,7 +40,7 @@ Public Class ChatServerLinkTests
     End Sub
 
     <Fact>
-    Public Sub S10_WithoutChatServerItListensAndRetriesAfterAMinute()
+    Public Sub WithoutChatServerItListensAndRetriesAfterAMinute()
         Using host As New ServerHost(LinkTo("127.0.0.1", "key1")), a As Client = Client.Login("a")
             Assert.Equal("Running<D>Err: Unable to Connect", WaitForStatus("Running<D>Err: Unable to Connect"))
             Using cs As New ChatServerHost("key1")
@@ -51,7 +51,7 @@ Public Class ChatServerLinkTests
     End Sub
 
     <Fact>
-    Public Sub S10_ConnectsThroughASocks5Proxy()
+    Public Sub ConnectsThroughASocks5Proxy()
         Dim proxy As Process = Process.Start(New ProcessStartInfo("microsocks", "-i 127.0.0.1 -p 11080 -u vl -P secret") With {.UseShellExecute = False})
         Try
             Dim cfg() As String = LinkTo("localhost", "key1").Concat({"Proxy=Y", "ProxyServer=127.0.0.1", "ProxyPort=11080", "ProxyUser=vl", "ProxyPw=" & modSettingEnc.EncryptStr("secret", "OM")}).ToArray
@@ -64,7 +64,7 @@ Public Class ChatServerLinkTests
     End Sub
 
     <Fact>
-    Public Sub S10_S11_ALateServerGetsTheUsersAndRelayedDataIsEncrypted()
+    Public Sub ALateServerGetsTheUsersAndRelayedDataIsEncrypted()
         Using hosts As New TestHosts, cs As New ChatServerHost("key1", "S")
             Dim h1 As TestHost = hosts.Hosts(0), h2 As TestHost = hosts.Hosts(1)
             Using ls1 As New ServerHost(h1, LinkTo(h1.Gateway, "key1")), a As Client = Client.Login("a", "pc", h1.Address)
@@ -88,7 +88,7 @@ Public Class ChatServerLinkTests
     End Sub
 
     <Fact>
-    Public Sub S11_UsersOfTwoLinkServersMeetTalkAndLeave()
+    Public Sub UsersOfTwoLinkServersMeetTalkAndLeave()
         Using hosts As New TestHosts, cs As New ChatServerHost("key1")
             Dim h1 As TestHost = hosts.Hosts(0), h2 As TestHost = hosts.Hosts(1)
             Dim logs As String = IO.Path.Combine(IO.Path.GetTempPath(), "vl-logs-" & Guid.NewGuid.ToString("N"))

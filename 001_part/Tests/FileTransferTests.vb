@@ -3,7 +3,7 @@ Imports System.Text
 Imports Xunit
 
 ''' <summary>
-''' Jobs S6 and S7: files between users of one server, and files kept for users who are away.
+''' Files between users of one server, and files kept for users who are away.
 ''' </summary>
 Public Class FileTransferTests
     Friend Shared ReadOnly Payload As String = RandomText(2500)
@@ -63,21 +63,21 @@ Public Class FileTransferTests
     End Sub
 
     <Fact>
-    Public Sub S6_FileToSeveralUsersArrivesAtEach()
+    Public Sub FileToSeveralUsersArrivesAtEach()
         Using host As New ServerHost(), a As Client = Client.Login("a"), b As Client = Client.Login("b"), c As Client = Client.Login("c")
             SendFile(a, "2,3", {b, c}, {2, 3})
         End Using
     End Sub
 
     <Fact>
-    Public Sub S6_FileToAllUsersArrivesAtEach()
+    Public Sub FileToAllUsersArrivesAtEach()
         Using host As New ServerHost(), a As Client = Client.Login("a"), b As Client = Client.Login("b"), c As Client = Client.Login("c")
             SendFile(a, "0", {b, c}, {2, 3})
         End Using
     End Sub
 
     <Fact>
-    Public Sub S6_CancelEndsTheTransfer()
+    Public Sub CancelEndsTheTransfer()
         Using host As New ServerHost(), a As Client = Client.Login("a"), b As Client = Client.Login("b")
             a.SendFrame("2|1|k1", 14, ChrW(14) & "1_1^file.bin^" & Payload.Length & "^k1;")
             b.WaitFor("file.bin")
@@ -93,7 +93,7 @@ Public Class FileTransferTests
     End Sub
 
     <Fact>
-    Public Sub S6_SenderLeavingEarlyGivesTheTransferUp()
+    Public Sub SenderLeavingEarlyGivesTheTransferUp()
         Using host As New ServerHost(), a As Client = Client.Login("a"), b As Client = Client.Login("b")
             a.SendFrame("2|1|k1", 14, ChrW(14) & "1_1^file.bin^" & Payload.Length & "^k1;")
             b.WaitFor("file.bin")
@@ -126,7 +126,7 @@ Public Class FileTransferTests
     End Function
 
     <Fact>
-    Public Sub S7_OfflineFileReachesTheAddresseeAtTheNextLogin()
+    Public Sub OfflineFileReachesTheAddresseeAtTheNextLogin()
         Using host As New ServerHost(), a As Client = Client.Login("a")
             a.SendFrame("..\x", 18, ChrW(18) & "x^F@D@id8@D@doc.txt^10^ok2")
             Dim kept As String = UploadOfflineFile(host, a)
@@ -144,7 +144,7 @@ Public Class FileTransferTests
     End Sub
 
     <Fact>
-    Public Sub S7_CancelledOfflineFileIsGoneAndTheNextItemFollows()
+    Public Sub CancelledOfflineFileIsGoneAndTheNextItemFollows()
         Using host As New ServerHost(), a As Client = Client.Login("a")
             Dim kept As String = UploadOfflineFile(host, a)
             a.SendFrame("b@pc", 17, ChrW(53) & "note^x^y^z^Da^5^6^7;")

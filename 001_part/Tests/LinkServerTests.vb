@@ -6,7 +6,8 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Jobs S1 to S5, each against the running server with scripted clients.
+''' Start and stop, the status pipe, login, messages, presence and offline messages, each against the
+''' running server with scripted clients.
 ''' </summary>
 Public Class LinkServerTests
 
@@ -19,7 +20,7 @@ Public Class LinkServerTests
     End Function
 
     <Fact>
-    Public Sub S1_StartsListensAnnouncesAndStops()
+    Public Sub StartsListensAnnouncesAndStops()
         Using udp As New UdpClient(New IPEndPoint(IPAddress.Loopback, 14110))
             udp.Client.ReceiveTimeout = 15000
             Dim host As New ServerHost()
@@ -36,14 +37,14 @@ Public Class LinkServerTests
     End Sub
 
     <Fact>
-    Public Sub S9_StatusPipeAnswersTheServerStatus()
+    Public Sub StatusPipeAnswersTheServerStatus()
         Using host As New ServerHost()
             Assert.Equal("Running<D>", ServerHost.Status())
         End Using
     End Sub
 
     <Fact>
-    Public Sub S2_LoginListsUsersAndLogoutTellsTheOthers()
+    Public Sub LoginListsUsersAndLogoutTellsTheOthers()
         Using host As New ServerHost(), a As Client = Client.Login("alice")
             Dim reply As String = a.WaitFor(ChrW(163))
             Assert.StartsWith(ChrW(15) & "1_1^1^0^0^;", reply)
@@ -56,7 +57,7 @@ Public Class LinkServerTests
     End Sub
 
     <Fact>
-    Public Sub S2_SecondLoginOfTheSameUserPushesTheFirstOut()
+    Public Sub SecondLoginOfTheSameUserPushesTheFirstOut()
         Using host As New ServerHost(), first As Client = Client.Login("alice"), second As Client = Client.Login("alice")
             Assert.Contains(ChrW(3) & "S;", first.WaitFor("S;"))
             Assert.True(first.WaitClosed())
@@ -65,7 +66,7 @@ Public Class LinkServerTests
     End Sub
 
     <Fact>
-    Public Sub S3_MessagesReachExactlyTheirAddressees()
+    Public Sub MessagesReachExactlyTheirAddressees()
         Using host As New ServerHost(), a As Client = Client.Login("a"), b As Client = Client.Login("b"), c As Client = Client.Login("c")
             a.ReadAll() : b.ReadAll() : c.Clear()
             b.Clear()
@@ -82,7 +83,7 @@ Public Class LinkServerTests
     End Sub
 
     <Fact>
-    Public Sub S3_AFrameSplitAcrossReadsIsJoinedAndTwoInOneAreBothTaken()
+    Public Sub AFrameSplitAcrossReadsIsJoinedAndTwoInOneAreBothTaken()
         Using host As New ServerHost(), a As Client = Client.Login("a"), b As Client = Client.Login("b")
             a.SendRaw(ChrW(0) & ChrW(1) & "2" & ChrW(0) & ChrW(9) & ChrW(12) & ChrW(1) & "sp")
             Threading.Thread.Sleep(300)
@@ -103,7 +104,7 @@ Public Class LinkServerTests
     End Sub
 
     <Fact>
-    Public Sub S4_PresenceChangesAreStoredAndPassedOn()
+    Public Sub PresenceChangesAreStoredAndPassedOn()
         Using host As New ServerHost(), a As Client = Client.Login("a"), b As Client = Client.Login("b")
             a.SendFrame("", 6, ChrW(6) & "1_1^busy;")
             Assert.Contains(ChrW(6) & "1_1^busy;", b.WaitFor("busy"))
@@ -121,7 +122,7 @@ Public Class LinkServerTests
     End Sub
 
     <Fact>
-    Public Sub S5_OfflineMessagesAreDeliveredNowOrAtTheNextLogin()
+    Public Sub OfflineMessagesAreDeliveredNowOrAtTheNextLogin()
         Using host As New ServerHost(), a As Client = Client.Login("a")
             Using b As Client = Client.Login("b")
                 a.SendFrame("b@pc", 17, ChrW(53) & "now^x^y^z^Da^5^6^7;")

@@ -11,7 +11,7 @@ using Xunit;
 
 namespace TorsaVo.Tests {
     /// <summary>
-    /// Jobs M1 to M7 and M9: the manager's window in this process (the tests run from the folder of
+    /// The manager's window in this process (the tests run from the folder of
     /// TorsaVo.exe, so it finds ls.cfg and the server there), with the sc stand-in on PATH.
     /// </summary>
     public class ManagerTests : IDisposable {
@@ -40,7 +40,7 @@ namespace TorsaVo.Tests {
         }
 
         [Fact]
-        public void M1_ListsTheServiceKeepsTheViewAndSorts() {
+        public void ListsTheServiceKeepsTheViewAndSorts() {
             Main m = Ui.Open();
             ListView list = Ui.Get<ListView>(m, "lstView");
             Assert.Equal(new[] { "VeldaLor Server", "", "TCP:14221", "VeldaLor Server" }, list.Items[0].SubItems.Cast<ListViewItem.ListViewSubItem>().Select(s => s.Text));
@@ -57,7 +57,7 @@ namespace TorsaVo.Tests {
         }
 
         [Fact]
-        public void M1_ComparerOrdersByColumnBothWays() {
+        public void ComparerOrdersByColumnBothWays() {
             var a = new ListViewItem(new[] { "b", "1" });
             var b = new ListViewItem(new[] { "a", "2" });
             Assert.True(new ListViewComparer(0, SortOrder.Ascending).Compare(a, b) > 0);
@@ -65,7 +65,7 @@ namespace TorsaVo.Tests {
         }
 
         [Fact]
-        public void M2_M5_StartShowsRunningAndStopEndsTheServer() {
+        public void StartShowsRunningAndStopEndsTheServer() {
             Main m = Ui.Open();
             Assert.Empty(Ui.Click(m, "tsbRun_Click"));
             Assert.Equal("Running", Ui.Get<ListView>(m, "lstView").Items[0].SubItems[1].Text);
@@ -79,7 +79,7 @@ namespace TorsaVo.Tests {
         }
 
         [Fact]
-        public void M1_M2_M5_ARunningServiceIsShownRunningUnderAToolbarInView() {
+        public void ARunningServiceIsShownRunningUnderAToolbarInView() {
             Sc("create VeldaLorLS binPath= " + Path.Combine(Folder, "VeldaLorServerService.exe"));
             Sc("start VeldaLorLS");
             Main m = Ui.Open();
@@ -94,7 +94,7 @@ namespace TorsaVo.Tests {
         }
 
         [Fact]
-        public void M2_MissingServiceProgramIsReported() {
+        public void MissingServiceProgramIsReported() {
             string exe = Path.Combine(Folder, "VeldaLorServerService.exe");
             File.Move(exe, exe + ".aside");
             try {
@@ -107,7 +107,7 @@ namespace TorsaVo.Tests {
         }
 
         [Fact]
-        public void M5_ChatServerErrorShowsRed() {
+        public void ChatServerErrorShowsRed() {
             File.AppendAllLines(Cfg, new[] { "CS=Y", "CSServer=127.0.0.1:1" });
             Main m = Ui.Open();
             Ui.Click(m, "tsbRun_Click");
@@ -118,7 +118,7 @@ namespace TorsaVo.Tests {
         }
 
         [Fact]
-        public void M3_ServerPanelChecksSavesAndTheServerReadsIt() {
+        public void ServerPanelChecksSavesAndTheServerReadsIt() {
             Main m = Ui.Open();
             Ui.Click(m, "btnLinkServer_Click");
             Assert.True(Ui.Get<RadioButton>(m, "optLite").Checked);
@@ -153,7 +153,7 @@ namespace TorsaVo.Tests {
         }
 
         [Fact]
-        public void M4_ChatServerPanelChecksAndSaves() {
+        public void ChatServerPanelChecksAndSaves() {
             Main m = Ui.Open();
             Ui.Click(m, "btnChatServer_Click");
             Ui.Get<CheckBox>(m, "chkCSConnect").Checked = true;
@@ -175,14 +175,14 @@ namespace TorsaVo.Tests {
         }
 
         [Fact]
-        public void M6_AboutOpens() {
+        public void AboutOpens() {
             Main m = Ui.Open();
             Assert.Contains("About", Ui.Click(m, "AboutToolStripMenuItem_Click").Single());
             m.Close();
         }
 
         [Fact]
-        public void M7_UninstallArgumentStopsTheServiceAndCloses() {
+        public void UninstallArgumentStopsTheServiceAndCloses() {
             Sc("create VeldaLorLS binPath= " + Path.Combine(Folder, "VeldaLorServerService.exe"));
             Sc("start VeldaLorLS");
             Assert.True(ServerListens());
@@ -192,7 +192,7 @@ namespace TorsaVo.Tests {
         }
 
         [Fact]
-        public void M9_ResetReloadsThePanel() {
+        public void ResetReloadsThePanel() {
             Main m = Ui.Open();
             Ui.Click(m, "btnLinkServer_Click");
             Ui.Get<RadioButton>(m, "optCentral").Checked = true;
