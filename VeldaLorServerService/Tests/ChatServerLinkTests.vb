@@ -125,6 +125,8 @@ Public Class ChatServerLinkTests
                         b.SendFrame("", 15, "1_1^T^fk9;")
                         Assert.Contains(ChrW(39) & "1_1^admin.csv^", b.WaitFor("^T;"))
                     End Using
+                    ' The servers take both logouts before the same users come again.
+                    Threading.Thread.Sleep(500)
                     Using b As Client = Client.Login("b", "pc", h2.Address), a As Client = Client.Login("a", "pc", h1.Address)
                         b.WaitFor("^1_1;")
                         a.Dispose()
